@@ -1,0 +1,20 @@
+namespace Melretro.RADIUS.Service
+{
+    internal class RequestOrigin
+    {
+        public byte[] OriginIP;
+        public int OriginPort;
+        public byte[] Authenticator = new byte[0x10];
+        public byte[] OriginalAuthenticator = new byte[0x10];
+
+        public RequestOrigin(byte[] OriginIP, int OriginPort, byte[] Authenticator)
+        {
+            this.OriginIP = OriginIP;
+            this.OriginPort = OriginPort;
+            // Input longer than 16 bytes throws; shorter input leaves trailing zeros. Copying
+            // keeps the caller's array unshared.
+            System.Array.Copy(Authenticator, this.Authenticator, Authenticator.Length);
+            System.Array.Copy(Authenticator, this.OriginalAuthenticator, Authenticator.Length);
+        }
+    }
+}
