@@ -107,6 +107,18 @@ namespace Melretro.RADIUS.Common
             Type = type;
         }
 
+        public Attribute(string name, Enums.AttributeCodes code, Enums.AttributeTypes type, byte vsaCode, int vendorCode) : this(name, code, type)
+        {
+            VSACode = vsaCode;
+            VendorCode = vendorCode;
+        }
+
+        private void Initialize()
+        {
+            attributeName = string.Empty;
+            attributeType = Enums.AttributeTypes.octets;
+        }
+
         public Attribute Clone()
         {
             // Value arrays are added by reference, so the clone and the source share each byte

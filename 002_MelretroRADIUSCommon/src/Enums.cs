@@ -1,6 +1,6 @@
 namespace Melretro.RADIUS.Common
 {
-    public class Enums
+    namespace Enums
     {
         public enum PacketType
         {
@@ -48,6 +48,7 @@ namespace Melretro.RADIUS.Common
             Framed_IP_Address = 8,
             Reply_Message = 18,
             State = 24,
+            Class = 25,
             Vendor_Specific = 26,
             Session_Timeout = 27,
             Called_Station_Id = 30,
@@ -85,8 +86,22 @@ namespace Melretro.RADIUS.Common
             MSCHAP_V2 = 29
         }
 
+        /// <summary>
+        /// Acct-Status-Type values on the wire.
+        /// </summary>
+        public enum AcctStatusType
+        {
+            Start = 1,
+            Stop = 2,
+            InterimUpdate = 3,
+            AccountingOn = 7,
+            AccountingOff = 8
+        }
+
         public enum EvaluationType
         {
+            Exist = -1,
+            NotExist = -2,
             EqualTo = 0,
             NotEqualTo = 1,
             LessThan = 2,

@@ -123,6 +123,14 @@ namespace Melretro.RADIUS.Common
             // off.
             _CheckPassword = true;
         }
+
+        /// <summary>
+        /// Creates a RADIUS packet class with its authenticator
+        /// </summary>
+        public RadiusPacket(Enums.PacketType code, int id, byte[] authenticator) : this(code, (byte)id)
+        {
+            Authenticator = authenticator;
+        }
         #endregion
 
         /// <summary>

@@ -36,7 +36,7 @@ namespace BusLayer
 
 
 			//logging
-			if ((Settings.Instance.Radius.PacketLog & PacketLogEnum.Authentication) == PacketLogEnum.Authentication)
+			if ((Settings.Instance.Radius.PacketLog & Settings.PacketLogType.Authentication) == Settings.PacketLogType.Authentication)
 				this.LogPacket(Packet, string.Empty);
 
 
@@ -53,14 +53,14 @@ namespace BusLayer
 			if (li.LoginID != Packet.UserName)
 			{
 				// Invalid User
-				Packet.SetAttrib(AttributeCodes.ReplyMessage, "Invalid User", true);
+				Packet.SetAttrib(AttributeCodes.Reply_Message, "Invalid User", true);
 				return 0;
 			}
 			
 			if (li.ServiceID == 0)
 			{
 				// No Service Assigned
-				Packet.SetAttrib(AttributeCodes.ReplyMessage, "No Service Assigned", true);
+				Packet.SetAttrib(AttributeCodes.Reply_Message, "No Service Assigned", true);
 				return 0;
 			}
 			
@@ -83,30 +83,30 @@ namespace BusLayer
 			if (li.Disable)
 			{
 				// Account Disabled
-				Packet.SetAttrib(AttributeCodes.ReplyMessage, "Account Disabled", true);
+				Packet.SetAttrib(AttributeCodes.Reply_Message, "Account Disabled", true);
 				return 0;
 			}
 
 			//check expirations
 			if (DateTime.Now > li.EndDate)
 			{
-				Packet.SetAttrib(AttributeCodes.ReplyMessage, "Account Expired", true);
+				Packet.SetAttrib(AttributeCodes.Reply_Message, "Account Expired", true);
 				return 0;
 			}
 			
 			//service disabled
 			if (li.ServiceDisable)
 			{
-				Packet.SetAttrib(AttributeCodes.ReplyMessage, "Service is Disabled", true);
+				Packet.SetAttrib(AttributeCodes.Reply_Message, "Service is Disabled", true);
 				return 0;
 			}
 
 			//max connections
-			if ((Packet.GetAttribIntegerValue(AttributeCodes.ServiceType) != 8) &&
+			if ((Packet.GetAttribIntegerValue(AttributeCodes.Service_Type) != 8) &&
 				(li.Connections >= li.MaxConn))
 			{
 				// Exceeding Concurrent Connections
-				Packet.SetAttrib(AttributeCodes.ReplyMessage, "Exceeding Concurrent Connections", true);
+				Packet.SetAttrib(AttributeCodes.Reply_Message, "Exceeding Concurrent Connections", true);
 				return 0;
 			}
 			
@@ -125,7 +125,7 @@ namespace BusLayer
 			// so the request is rejected before any credit check.
 			if (Fee1 < 0)
 			{
-				Packet.SetAttrib(AttributeCodes.ReplyMessage, "Service not allowed in this Period.", true);
+				Packet.SetAttrib(AttributeCodes.Reply_Message, "Service not allowed in this Period.", true);
 				return 0;
 			}
 
@@ -159,9 +159,9 @@ namespace BusLayer
 				{
 					// Service-Type 8 requests skip the credit rejection, matching the way they
 					// also skip the concurrent-connection limit above.
-					if (Packet.GetAttribIntegerValue(AttributeCodes.ServiceType) != 8)
+					if (Packet.GetAttribIntegerValue(AttributeCodes.Service_Type) != 8)
 					{
-						Packet.SetAttrib(AttributeCodes.ReplyMessage, "Insufficient Credit", true);
+						Packet.SetAttrib(AttributeCodes.Reply_Message, "Insufficient Credit", true);
 
 						// insufficient credit
 
@@ -219,7 +219,7 @@ namespace BusLayer
 			//fixed IP
 			if (li.IP != string.Empty)
 			{
-				Attribute attrib = Dictionary.GetAttrib((byte)AttributeCodes.FramedIPAddress);
+				Attribute attrib = Dictionary.GetAttrib((byte)AttributeCodes.Framed_IP_Address);
 				attrib.SetValue(li.IP);
 				Packet.SetAttrib(attrib, true);
 				attrib = null;
@@ -254,7 +254,7 @@ namespace BusLayer
 				return;
 
 			//logging
-			if ((Settings.Instance.Radius.PacketLog & PacketLogEnum.AccountingStart) == PacketLogEnum.AccountingStart)
+			if ((Settings.Instance.Radius.PacketLog & Settings.PacketLogType.AccountingStart) == Settings.PacketLogType.AccountingStart)
 				this.LogPacket(Packet, "");
 
 			if (Packet.UserName == null)
@@ -305,7 +305,7 @@ namespace BusLayer
 			if ((Settings.Instance.BusLayerCode & 1) != 1) return;
 
 			//logging
-			if ((Settings.Instance.Radius.PacketLog & PacketLogEnum.AccountingStop) == PacketLogEnum.AccountingStop)
+			if ((Settings.Instance.Radius.PacketLog & Settings.PacketLogType.AccountingStop) == Settings.PacketLogType.AccountingStop)
 				this.LogPacket(Packet, "");
 
 			if (Packet.UserName == null)
@@ -422,7 +422,7 @@ namespace BusLayer
 				return;
 
 			//logging
-			if ((Settings.Instance.Radius.PacketLog & PacketLogEnum.AccountingInterim) == PacketLogEnum.AccountingInterim)
+			if ((Settings.Instance.Radius.PacketLog & Settings.PacketLogType.AccountingOther) == Settings.PacketLogType.AccountingOther)
 				this.LogPacket(Packet, "");
 
 			uint x1 = ByteUtils.Byte2uInt(Packet.GetAttribValue("Acct-Status-Type"));
@@ -550,43 +550,43 @@ namespace BusLayer
 		private AccountingInfo CreateAccountingInfo(RadiusPacket Packet)
 		{
 			return new AccountingInfo(Packet.UserName,
-				Packet.GetAttribStringValue(AttributeCodes.NASIPAddress),
-				Packet.GetAttribStringValue(AttributeCodes.NASPort),
-				Packet.GetAttribStringValue(AttributeCodes.FramedIPAddress),
-				Packet.GetAttribStringValue(AttributeCodes.AcctSessionID),
+				Packet.GetAttribStringValue(AttributeCodes.NAS_IP_Address),
+				Packet.GetAttribStringValue(AttributeCodes.NAS_Port),
+				Packet.GetAttribStringValue(AttributeCodes.Framed_IP_Address),
+				Packet.GetAttribStringValue(AttributeCodes.Acct_Session_Id),
 				DateTime.Now);
 		}
 
 		private ConnectedInfo CreateConnectedInfo(RadiusPacket Packet)
 		{
 			return new ConnectedInfo(Packet.UserName,
-				Packet.GetAttribStringValue(AttributeCodes.NASIPAddress),
-				Packet.GetAttribStringValue(AttributeCodes.NASPort),
-				Packet.GetAttribStringValue(AttributeCodes.FramedIPAddress),
-				Packet.GetAttribStringValue(AttributeCodes.AcctSessionID),
-				Packet.GetAttribStringValue(AttributeCodes.CalledStationID),
+				Packet.GetAttribStringValue(AttributeCodes.NAS_IP_Address),
+				Packet.GetAttribStringValue(AttributeCodes.NAS_Port),
+				Packet.GetAttribStringValue(AttributeCodes.Framed_IP_Address),
+				Packet.GetAttribStringValue(AttributeCodes.Acct_Session_Id),
+				Packet.GetAttribStringValue(AttributeCodes.Called_Station_Id),
 				DateTime.Now);
 		}
 
 		private void AddUsageInfo(RadiusPacket Packet, ref AccountingInfo Info)
 		{
 			Info.BySeconds = Settings.Instance.Radius.BySeconds;
-			Info.TotalTime = Packet.GetAttribIntegerValue(AttributeCodes.AcctSessionTime);
+			Info.TotalTime = Packet.GetAttribIntegerValue(AttributeCodes.Acct_Session_Time);
 
 			//octets, extended by gigawords
-			Info.InOctets = Packet.GetAttribIntegerValue(AttributeCodes.AcctInputOctets);
+			Info.InOctets = Packet.GetAttribIntegerValue(AttributeCodes.Acct_Input_Octets);
 			// This checks whether the Gigawords attribute is present at all, so the octets are
 			// only extended when the client sends it.
 			if (Packet.GetAttribValue("Acct-Input-Gigawords") != null)
-				Info.InOctets += Convert.ToUInt64(Packet.GetAttribIntegerValue(AttributeCodes.AcctInputGigawords)) *
+				Info.InOctets += Convert.ToUInt64(Packet.GetAttribIntegerValue(AttributeCodes.Acct_Input_Gigawords)) *
 					Convert.ToUInt64(Math.Pow(2, 32));
 
-			Info.OutOctets = Convert.ToUInt64(Packet.GetAttribIntegerValue(AttributeCodes.AcctOutputOctets));
+			Info.OutOctets = Convert.ToUInt64(Packet.GetAttribIntegerValue(AttributeCodes.Acct_Output_Octets));
 			if (Packet.GetAttribValue("Acct-Output-Gigawords") != null)
-				Info.OutOctets += Convert.ToUInt64(Packet.GetAttribIntegerValue(AttributeCodes.AcctOutputGigawords)) *
+				Info.OutOctets += Convert.ToUInt64(Packet.GetAttribIntegerValue(AttributeCodes.Acct_Output_Gigawords)) *
 					Convert.ToUInt64(Math.Pow(2, 32));
 
-			Info.TerminationCause = Packet.GetAttribIntegerValue(AttributeCodes.AcctTerminateCause);
+			Info.TerminationCause = Packet.GetAttribIntegerValue(AttributeCodes.Acct_Terminate_Cause);
 			Info.StartTime = DateTime.Now;
 		}
 
@@ -598,7 +598,7 @@ namespace BusLayer
 
 
 			//logging
-			if ((Settings.Instance.Radius.PacketLog & PacketLogEnum.ForWardedPackets) == PacketLogEnum.ForWardedPackets)
+			if ((Settings.Instance.Radius.PacketLog & Settings.PacketLogType.Forwarded) == Settings.PacketLogType.Forwarded)
 				this.LogPacket(Packet, TargetIP);
 		}
 
@@ -610,7 +610,7 @@ namespace BusLayer
 
 
 			//logging
-			if ((Settings.Instance.Radius.PacketLog & PacketLogEnum.ForWardedPackets) == PacketLogEnum.ForWardedPackets)
+			if ((Settings.Instance.Radius.PacketLog & Settings.PacketLogType.Forwarded) == Settings.PacketLogType.Forwarded)
 				this.LogPacket(Packet, TargetIP);
 		}
 
@@ -621,7 +621,7 @@ namespace BusLayer
 				return;
 
 			//logging
-			if ((Settings.Instance.Radius.PacketLog & PacketLogEnum.ForWardedPackets) == PacketLogEnum.ForWardedPackets)
+			if ((Settings.Instance.Radius.PacketLog & Settings.PacketLogType.Forwarded) == Settings.PacketLogType.Forwarded)
 				this.LogPacket(Packet, TargetIP);
 		}
 
@@ -982,23 +982,23 @@ namespace BusLayer
 				PacketID = 0;
 			// Sent as all zeros; RadiusPacket is given this vector as is.
 			byte[] authvector = new byte[16];
-			RadiusPacket rp = new RadiusPacket(PacketType.DisconnectRequest,
+			RadiusPacket rp = new RadiusPacket(PacketType.Disconnect_Request,
 				Convert.ToByte(PacketID), authvector);
 			rp.Client = Client;
-			Attribute attrib = Dictionary.GetAttrib((byte)AttributeCodes.NASIPAddress);
+			Attribute attrib = Dictionary.GetAttrib((byte)AttributeCodes.NAS_IP_Address);
 			attrib.SetValue(User.NasIP);
 			rp.SetAttrib(attrib, true);
 			rp.SetAttrib(Settings.Instance.Radius.UserNameAttribute,User.LoginID, true);
 			if (! string.IsNullOrEmpty(User.IP))
 			{
-				attrib = Dictionary.GetAttrib((byte)AttributeCodes.FramedIPAddress);
+				attrib = Dictionary.GetAttrib((byte)AttributeCodes.Framed_IP_Address);
 				attrib.SetValue(User.IP);
 				rp.SetAttrib(attrib, true);
 			}
 			if (! string.IsNullOrEmpty(User.AcctSessionId))
-				rp.SetAttrib(AttributeCodes.AcctSessionID, User.AcctSessionId, true);
+				rp.SetAttrib(AttributeCodes.Acct_Session_Id, User.AcctSessionId, true);
 			if (! string.IsNullOrEmpty(User.CalledStationID))
-				rp.SetAttrib(AttributeCodes.CalledStationID, User.CalledStationID, true);
+				rp.SetAttrib(AttributeCodes.Called_Station_Id, User.CalledStationID, true);
 
 			//Cisco Port can be different
 			IPEndPoint NasEndpoint = new IPEndPoint(IPAddress.Parse(User.NasIP), Client.IncomingPort);
@@ -1056,12 +1056,12 @@ namespace BusLayer
 				PacketID = 0;
 			
 			byte[] authVector = new byte[16];
-			RadiusPacket rp = new RadiusPacket(PacketType.CoARequest,
+			RadiusPacket rp = new RadiusPacket(PacketType.CoA_Request,
 				Convert.ToByte(PacketID), authVector);
 
 			rp.Client = Client;
 
-			Attribute attrib = Dictionary.GetAttrib((byte)AttributeCodes.NASIPAddress);
+			Attribute attrib = Dictionary.GetAttrib((byte)AttributeCodes.NAS_IP_Address);
 			attrib.SetValue(User.NasIP);
 			rp.SetAttrib(attrib, true);
 			
@@ -1069,16 +1069,16 @@ namespace BusLayer
 			
 			if (! string.IsNullOrEmpty(User.IP))
 			{
-				attrib = Dictionary.GetAttrib((byte)AttributeCodes.FramedIPAddress);
+				attrib = Dictionary.GetAttrib((byte)AttributeCodes.Framed_IP_Address);
 				attrib.SetValue(User.IP);
 				rp.SetAttrib(attrib, true);
 			}
 			
 			if (! string.IsNullOrEmpty(User.AcctSessionId))
-				rp.SetAttrib(AttributeCodes.AcctSessionID, User.AcctSessionId, true);
+				rp.SetAttrib(AttributeCodes.Acct_Session_Id, User.AcctSessionId, true);
 			
 			if (! string.IsNullOrEmpty(User.CalledStationID))
-				rp.SetAttrib(AttributeCodes.CalledStationID, User.CalledStationID, true);
+				rp.SetAttrib(AttributeCodes.Called_Station_Id, User.CalledStationID, true);
 
 			rp = AddCustomAttributes(rp, AttributeCol); 
 

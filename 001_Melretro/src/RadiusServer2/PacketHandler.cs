@@ -82,10 +82,10 @@ namespace RadiusServer2
 
 			switch (packetType)
 			{
-				case Melretro.RADIUS.Common.Enums.PacketType.AccessRequest:
+				case Melretro.RADIUS.Common.Enums.PacketType.Access_Request:
 					Settings.Instance.Counters.Authentication.Increment();
 					break;
-				case Melretro.RADIUS.Common.Enums.PacketType.AccountingRequest:
+				case Melretro.RADIUS.Common.Enums.PacketType.Accounting_Request:
 					Settings.Instance.Counters.Accounting.Increment();
 					break;
 			}
@@ -119,7 +119,7 @@ namespace RadiusServer2
 					}
 					attribValue = ByteUtils.ArrayPart(packetData, i + 1, attribLength - 2);
 
-					if (attribType == (int)Melretro.RADIUS.Common.Enums.AttributeCodes.MesgAuthenticator)
+					if (attribType == (int)Melretro.RADIUS.Common.Enums.AttributeCodes.Message_Authenticator)
 					{
 						if (attribLength != 18)
 						{
@@ -130,7 +130,7 @@ namespace RadiusServer2
 
 					switch (attribType)
 					{
-						case (int)Melretro.RADIUS.Common.Enums.AttributeCodes.VSA:
+						case (int)Melretro.RADIUS.Common.Enums.AttributeCodes.Vendor_Specific:
 							if (attribLength < 8)
 							{
 								throw new ApplicationException("Wrong attribute length! Vendor-Specific attribute length cannot be less than 8!");
@@ -190,25 +190,25 @@ namespace RadiusServer2
 
 			if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo)
 			{
-				packet.LogPacket(RadiusPacket.DirectionEnum.Rx, ((IPEndPoint)remoteEndPoint).Address.ToString());
+				packet.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 			}
 
 			originalPacket = packet.Clone();
 			packet.SetAttrib(packet.GetUserNameAttribName(), packet.UserName.Trim(), true);
 
-			if (packet.Code != Melretro.RADIUS.Common.Enums.PacketType.AccessRequest)
+			if (packet.Code != Melretro.RADIUS.Common.Enums.PacketType.Access_Request)
 			{
 				byte[] authData = packetData;
 				switch (packet.Code)
 				{
-					case Melretro.RADIUS.Common.Enums.PacketType.AccountingRequest:
+					case Melretro.RADIUS.Common.Enums.PacketType.Accounting_Request:
 						Array.Clear(authData, 4, 16);
 						break;
-					case Melretro.RADIUS.Common.Enums.PacketType.AccountingResponse:
-					case Melretro.RADIUS.Common.Enums.PacketType.AccessAccept:
-					case Melretro.RADIUS.Common.Enums.PacketType.AccessReject:
-					case Melretro.RADIUS.Common.Enums.PacketType.AccessChallenge:
-						byte[] classValue = packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.ClassAttr, -1);
+					case Melretro.RADIUS.Common.Enums.PacketType.Accounting_Response:
+					case Melretro.RADIUS.Common.Enums.PacketType.Access_Accept:
+					case Melretro.RADIUS.Common.Enums.PacketType.Access_Reject:
+					case Melretro.RADIUS.Common.Enums.PacketType.Access_Challenge:
+						byte[] classValue = packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.Class, -1);
 						if (classValue != null)
 						{
 							byte[] localAddress = ((IPEndPoint)socket.LocalEndPoint).Address.GetAddressBytes();
@@ -239,17 +239,17 @@ namespace RadiusServer2
 				}
 			}
 
-			if (packet.Attributes[Melretro.RADIUS.Common.Enums.AttributeCodes.MesgAuthenticator] != null)
+			if (packet.Attributes[Melretro.RADIUS.Common.Enums.AttributeCodes.Message_Authenticator] != null)
 			{
 				byte[] msgAuthData = packetData;
 				Array.Clear(msgAuthData, msgAuthOffset, 16);
-				if (packet.Code != Melretro.RADIUS.Common.Enums.PacketType.AccessRequest && proxyContext != null)
+				if (packet.Code != Melretro.RADIUS.Common.Enums.PacketType.Access_Request && proxyContext != null)
 				{
 					Array.Copy(proxyContext.StateBlock, 0, msgAuthData, 4, 16);
 				}
 				HMACMD5 hmac = new HMACMD5(packet.Client.SecretBytes);
 
-				if (!ByteUtils.AreEqual(hmac.ComputeHash(msgAuthData), packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.MesgAuthenticator, 0)))
+				if (!ByteUtils.AreEqual(hmac.ComputeHash(msgAuthData), packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.Message_Authenticator, 0)))
 				{
 					Utilities.WriteTraceLogError(new LogEvent((IPEndPoint)remoteEndPoint, "Message-Authenticator verification failed! Packet dump: " + BitConverter.ToString(packetData)));
 					return;
@@ -261,7 +261,7 @@ namespace RadiusServer2
 			IPEndPoint proxyEndPoint = null;
 			if (Settings.Instance.Radius.EnableProxy)
 			{
-				if ((packet.Code == Melretro.RADIUS.Common.Enums.PacketType.AccessRequest) || (packet.Code == Melretro.RADIUS.Common.Enums.PacketType.AccountingRequest))
+				if ((packet.Code == Melretro.RADIUS.Common.Enums.PacketType.Access_Request) || (packet.Code == Melretro.RADIUS.Common.Enums.PacketType.Accounting_Request))
 				{
 					foreach (ProxyInfo.ProxyRule rule in ProxyInfo.Rules)
 					{
@@ -296,10 +296,10 @@ namespace RadiusServer2
 
 							switch (packet.Code)
 							{
-								case Melretro.RADIUS.Common.Enums.PacketType.AccessRequest:
+								case Melretro.RADIUS.Common.Enums.PacketType.Access_Request:
 									proxyEndPoint = new IPEndPoint(IPAddress.Parse(rule.AuthServer), rule.AuthPort);
 									break;
-								case Melretro.RADIUS.Common.Enums.PacketType.AccountingRequest:
+								case Melretro.RADIUS.Common.Enums.PacketType.Accounting_Request:
 									proxyEndPoint = new IPEndPoint(IPAddress.Parse(rule.AccServer), rule.AccPort);
 									break;
 							}
@@ -314,7 +314,7 @@ namespace RadiusServer2
 
 			switch (packet.Code)
 			{
-				case Melretro.RADIUS.Common.Enums.PacketType.AccessRequest:
+				case Melretro.RADIUS.Common.Enums.PacketType.Access_Request:
 					if (proxyEndPoint != null)
 					{
 						ForwardRequest(packet, proxyEndPoint);
@@ -341,7 +341,7 @@ namespace RadiusServer2
 						{
 							if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning && (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo == false))
 							{
-								originalPacket.LogPacket(RadiusPacket.DirectionEnum.Rx, ((IPEndPoint)remoteEndPoint).Address.ToString());
+								originalPacket.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 							}
 							string error = "ERROR during packet processing: " + Utilities.GetAllErrorMessages(ex);
 							Settings.Instance.RadiusLog.WriteEntry(error, EventLogEntryType.Error);
@@ -353,7 +353,7 @@ namespace RadiusServer2
 						}
 					}
 					break;
-				case Melretro.RADIUS.Common.Enums.PacketType.AccountingRequest:
+				case Melretro.RADIUS.Common.Enums.PacketType.Accounting_Request:
 					if (proxyEndPoint != null)
 					{
 						ForwardAccounting(packet, proxyEndPoint);
@@ -363,7 +363,7 @@ namespace RadiusServer2
 						BusLayer.Business accountingBusiness = new BusLayer.Business();
 						try
 						{
-							switch (packet.GetAttribIntegerValue(Melretro.RADIUS.Common.Enums.AttributeCodes.AcctStatusType, 0))
+							switch (packet.GetAttribIntegerValue(Melretro.RADIUS.Common.Enums.AttributeCodes.Acct_Status_Type, 0))
 							{
 								case 1:
 									accountingBusiness.AccountingStart(packet);
@@ -380,7 +380,7 @@ namespace RadiusServer2
 						{
 							if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning && (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo == false))
 							{
-								originalPacket.LogPacket(RadiusPacket.DirectionEnum.Rx, ((IPEndPoint)remoteEndPoint).Address.ToString());
+								originalPacket.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 							}
 							string accountingError = "ERROR during packet processing: " + Utilities.GetAllErrorMessages(ex2);
 							Settings.Instance.RadiusLog.WriteEntry(accountingError, EventLogEntryType.Error);
@@ -408,7 +408,7 @@ namespace RadiusServer2
 			{
 				packet.SetAttrib(packet.H323VendorID, 103, "Accept-Reason=0", true);
 			}
-			SendPacket(packet, Melretro.RADIUS.Common.Enums.PacketType.AccessAccept, (IPEndPoint)remoteEndPoint);
+			SendPacket(packet, Melretro.RADIUS.Common.Enums.PacketType.Access_Accept, (IPEndPoint)remoteEndPoint);
 			Settings.Instance.Counters.Accepted.Increment();
 		}
 
@@ -417,11 +417,11 @@ namespace RadiusServer2
 		{
 			if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning && (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo == false))
 			{
-				originalPacket.LogPacket(RadiusPacket.DirectionEnum.Rx, ((IPEndPoint)remoteEndPoint).Address.ToString());
+				originalPacket.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 			}
 
 			byte rejectReason;
-			switch (packet.GetAttribStringValue(Melretro.RADIUS.Common.Enums.AttributeCodes.ReplyMessage, -1))
+			switch (packet.GetAttribStringValue(Melretro.RADIUS.Common.Enums.AttributeCodes.Reply_Message, -1))
 			{
 				case "invalid username or password.":
 					rejectReason = 1;
@@ -457,9 +457,9 @@ namespace RadiusServer2
 				packet.SetAttrib(packet.H323VendorID, 103, "Reject-Reason=" + rejectReason, true);
 			}
 
-			SendPacket(packet, Melretro.RADIUS.Common.Enums.PacketType.AccessReject, (IPEndPoint)remoteEndPoint);
+			SendPacket(packet, Melretro.RADIUS.Common.Enums.PacketType.Access_Reject, (IPEndPoint)remoteEndPoint);
 
-			Utilities.WriteTraceLogError(new LogEvent((IPEndPoint)remoteEndPoint, "Access-Reject sent to user: " + packet.UserName + " Reply: " + ByteUtils.ByteToString(packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.ReplyMessage))));
+			Utilities.WriteTraceLogError(new LogEvent((IPEndPoint)remoteEndPoint, "Access-Reject sent to user: " + packet.UserName + " Reply: " + ByteUtils.ByteToString(packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.Reply_Message))));
 
 			Settings.Instance.Counters.Rejected.Increment();
 		}
@@ -467,13 +467,13 @@ namespace RadiusServer2
 		[MethodImpl(MethodImplOptions.NoInlining)]
 		private void SendChallenge(RadiusPacket packet)
 		{
-			SendPacket(packet, Melretro.RADIUS.Common.Enums.PacketType.AccessChallenge, (IPEndPoint)remoteEndPoint);
+			SendPacket(packet, Melretro.RADIUS.Common.Enums.PacketType.Access_Challenge, (IPEndPoint)remoteEndPoint);
 		}
 
 		[MethodImpl(MethodImplOptions.NoInlining)]
 		private void SendAccountingResponse(RadiusPacket packet)
 		{
-			SendPacket(packet, Melretro.RADIUS.Common.Enums.PacketType.AccountingResponse, (IPEndPoint)remoteEndPoint);
+			SendPacket(packet, Melretro.RADIUS.Common.Enums.PacketType.Accounting_Response, (IPEndPoint)remoteEndPoint);
 		}
 
 		[MethodImpl(MethodImplOptions.NoInlining)]
@@ -483,19 +483,19 @@ namespace RadiusServer2
 			business.OnForwardRequest(packet, ((IPEndPoint)target).Address.ToString());
 
 			string authType = "pap";
-			if (packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.ChapPassword) != null)
+			if (packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.CHAP_Password) != null)
 			{
 				authType = "chap";
 			}
-			if (packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.MschapChallenge) != null)
+			if (packet.GetAttribValue("MS-CHAP-Challenge") != null)
 			{
 				authType = "mschap1";
 			}
-			if (packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.MschapResponse) != null)
+			if (packet.GetAttribValue("MS-CHAP2-Response") != null)
 			{
 				authType = "mschap2";
 			}
-			if (packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.EAPMessage) != null)
+			if (packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.EAP_Message) != null)
 			{
 				authType = "eap";
 			}
@@ -503,7 +503,7 @@ namespace RadiusServer2
 			string password = "";
 			if (authType == "pap")
 			{
-				password = Security.DecryptPass(packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.UserPassword), packet.Client.SecretBytes, packet.Authenticator);
+				password = Security.DecryptPass(packet.GetAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.User_Password), packet.Client.SecretBytes, packet.Authenticator);
 			}
 
 			packet.Client = Settings.Instance.Clients.GetClient(((IPEndPoint)target).Address.ToString());
@@ -511,7 +511,7 @@ namespace RadiusServer2
 			{
 				if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning && (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo == false))
 				{
-					originalPacket.LogPacket(RadiusPacket.DirectionEnum.Rx, ((IPEndPoint)remoteEndPoint).Address.ToString());
+					originalPacket.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 				}
 				Utilities.WriteTraceLogError(new LogEvent((IPEndPoint)remoteEndPoint, "Proxy RADIUS client is not configured for this NAS: " + ((IPEndPoint)target).Address.ToString()));
 				return;
@@ -519,7 +519,7 @@ namespace RadiusServer2
 
 			if (authType == "pap")
 			{
-				packet.SetAttrib(Melretro.RADIUS.Common.Enums.AttributeCodes.UserPassword, Security.EncryptPass(ByteUtils.StringToByte(password), packet.Client.SecretBytes, packet.Authenticator), true);
+				packet.SetAttrib(Melretro.RADIUS.Common.Enums.AttributeCodes.User_Password, Security.EncryptPass(ByteUtils.StringToByte(password), packet.Client.SecretBytes, packet.Authenticator), true);
 			}
 
 			requestCounter++;
@@ -535,7 +535,7 @@ namespace RadiusServer2
 			localAddress = ByteUtils.RedimPreserve(localAddress, 4);
 			byte[] classValue;
 			classValue = ByteUtils.MergeArrays(new Array[] { localAddress, ByteUtils.Int2Byte(Convert.ToInt32(requestCounter)) });
-			packet.SetAttrib(Melretro.RADIUS.Common.Enums.AttributeCodes.ClassAttr, classValue, false);
+			packet.SetAttrib(Melretro.RADIUS.Common.Enums.AttributeCodes.Class, classValue, false);
 
 			SendPacket(packet, (Melretro.RADIUS.Common.Enums.PacketType)Enum.Parse(typeof(Melretro.RADIUS.Common.Enums.PacketType), packet.Code.ToString()), (IPEndPoint)target);
 		}
@@ -552,7 +552,7 @@ namespace RadiusServer2
 			{
 				if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning && (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo == false))
 				{
-					originalPacket.LogPacket(RadiusPacket.DirectionEnum.Rx, ((IPEndPoint)remoteEndPoint).Address.ToString());
+					originalPacket.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 				}
 
 				Utilities.WriteTraceLogError(new LogEvent((IPEndPoint)remoteEndPoint, "Proxy RADIUS client is not configured for this NAS: " + ((IPEndPoint)target).Address.ToString()));
@@ -573,7 +573,7 @@ namespace RadiusServer2
 			localAddress = ByteUtils.RedimPreserve(localAddress, 4);
 			byte[] classValue;
 			classValue = ByteUtils.MergeArrays(new Array[] { localAddress, ByteUtils.Int2Byte(Convert.ToInt32(requestCounter)) });
-			packet.SetAttrib(Melretro.RADIUS.Common.Enums.AttributeCodes.ClassAttr, classValue, false);
+			packet.SetAttrib(Melretro.RADIUS.Common.Enums.AttributeCodes.Class, classValue, false);
 
 			Array.Clear(packet.Authenticator, 0, 16);
 			SendPacket(packet, (Melretro.RADIUS.Common.Enums.PacketType)Enum.Parse(typeof(Melretro.RADIUS.Common.Enums.PacketType), packet.Code.ToString()), (IPEndPoint)target);
@@ -588,7 +588,7 @@ namespace RadiusServer2
 			BusLayer.Business business = new BusLayer.Business();
 			business.OnForwardToNAS(packet, nasEndPoint.Address.ToString());
 
-			packet.RemoveLastAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.ClassAttr);
+			packet.RemoveLastAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.Class);
 			packet.Authenticator = context.CounterBlock;
 
 			packet.Client = Settings.Instance.Clients.GetClient(nasEndPoint.Address.ToString());
@@ -596,7 +596,7 @@ namespace RadiusServer2
 			{
 				if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning && (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo == false))
 				{
-					originalPacket.LogPacket(RadiusPacket.DirectionEnum.Rx, ((IPEndPoint)remoteEndPoint).Address.ToString());
+					originalPacket.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 				}
 				Utilities.WriteTraceLogError(new LogEvent((IPEndPoint)remoteEndPoint, "Proxy RADIUS client is not configured for this NAS: " + nasEndPoint.Address.ToString()));
 				return;
