@@ -4,13 +4,15 @@ set -e
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 dotnet build Melretro.slnx -nologo -v q
-XUNIT=$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
 PIDS=""
 trap 'kill $PIDS 2>/dev/null || true' EXIT
 # --- SQL Server stand-in (database) ---
 # --- end SQL Server stand-in ---
 # --- admin site (nginx + fastcgi-mono-server4) ---
+fastcgi-mono-server4 /applications=/:$PWD/006_RalveRen/src /socket=tcp:127.0.0.1:9000 >/dev/null 2>&1 & PIDS="$PIDS $!"
+nginx -p 006_RalveRen/ -c nginx.conf & PIDS="$PIDS $!"
+for i in $(seq 60); do curl -sf -o /dev/null http://127.0.0.1:8080/login.aspx && break; sleep 1; done
 # --- end admin site ---
 for t in tests/*/bin/*.Tests.dll; do
-    xvfb-run -a mono "$XUNIT" "$t" -parallel none
+    xvfb-run -a mono "$(dirname "$t")/xunit.console.exe" "$t" -parallel none -noappdomain
 done

@@ -394,6 +394,19 @@ namespace Melretro.RADIUS.Common
             /// </summary>
             public MelretroCounters()
             {
+                // No installer registers the category, so the first use does.
+                if (!PerformanceCounterCategory.Exists("Melretro.RADIUS Server"))
+                {
+                    CounterCreationDataCollection counters = new CounterCreationDataCollection();
+                    counters.Add(new CounterCreationData("Melretro_Requests_Total", "Requests received", PerformanceCounterType.NumberOfItems32));
+                    counters.Add(new CounterCreationData("Melretro_Requests_PerSecond", "Requests per second", PerformanceCounterType.RateOfCountsPerSecond32));
+                    counters.Add(new CounterCreationData("Melretro_AuthRequests_Total", "Authentication requests", PerformanceCounterType.NumberOfItems32));
+                    counters.Add(new CounterCreationData("Melretro_AccRequests_Total", "Accounting requests", PerformanceCounterType.NumberOfItems32));
+                    counters.Add(new CounterCreationData("Melretro_Accepted_Total", "Accepted requests", PerformanceCounterType.NumberOfItems32));
+                    counters.Add(new CounterCreationData("Melretro_Rejected_Total", "Rejected requests", PerformanceCounterType.NumberOfItems32));
+                    PerformanceCounterCategory.Create("Melretro.RADIUS Server", "Melretro RADIUS Server", PerformanceCounterCategoryType.SingleInstance, counters);
+                }
+
                 Total = new PerformanceCounter("Melretro.RADIUS Server", "Melretro_Requests_Total", false);
                 PerSecond = new PerformanceCounter("Melretro.RADIUS Server", "Melretro_Requests_PerSecond", false);
                 Authentication = new PerformanceCounter("Melretro.RADIUS Server", "Melretro_AuthRequests_Total", false);
