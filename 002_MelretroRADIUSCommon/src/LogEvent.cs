@@ -32,10 +32,10 @@ namespace Melretro.RADIUS.Common
 
         public override string ToString()
         {
-            // Every "*clientIP*" placeholder in the message is replaced with the client address.
+            // Every "<ClientIP>" placeholder in the message is replaced with the client address.
             // The timestamp is local time at formatting, not at construction. A null Message
             // throws here.
-            return String.Format("[{0}] {1}", DateTime.Now.ToString(), Message.Replace("*clientIP*", ClientIP));
+            return String.Format("[{0}] {1}", DateTime.Now.ToString(), Message.Replace("<ClientIP>", ClientIP));
         }
     }
 }

@@ -353,10 +353,10 @@ namespace BusLayer
 				string Disconnect_Cause = Packet.GetAttribStringValue("h323-disconnect-cause");
 				bool Found = false;
 				// A stop with no disconnect cause is still charged. Only a cause that appears in
-				// none of the comma-separated configured values skips charging.
+				// none of the semicolon-separated configured values skips charging.
 				if (Disconnect_Cause != string.Empty)
 				{
-					foreach (string s in Settings.Instance.VoIP.Disconnect_Causes_Charged.Split(new char[] {','}))
+					foreach (string s in Settings.Instance.VoIP.Disconnect_Causes_Charged.Split(new char[] {';'}))
 					{
 						if (Disconnect_Cause == "h323-disconnect-cause=" + s.Trim())
 						{

@@ -163,6 +163,7 @@ namespace RadiusServer2
 							if ((attrib != null) && attrib.Name.ToLower().IndexOf("h323-") != -1)
 							{
 								packet.H323VendorID = vendorId;
+								packet.IsVoIP = true;
 							}
 							break;
 						default:
@@ -265,7 +266,7 @@ namespace RadiusServer2
 				{
 					foreach (ProxyInfo.ProxyRule rule in ProxyInfo.Rules)
 					{
-						string ruleValue = packet.Attributes[rule.AttribName].ToString(0);
+						string ruleValue = packet.GetAttribStringValue(rule.AttribName, 0);
 						bool matched = false;
 						if (string.IsNullOrEmpty(ruleValue) == false)
 						{
@@ -423,22 +424,23 @@ namespace RadiusServer2
 			byte rejectReason;
 			switch (packet.GetAttribStringValue(Melretro.RADIUS.Common.Enums.AttributeCodes.Reply_Message, -1))
 			{
-				case "invalid username or password.":
+				case "Invalid User":
+				case "Invalid Password":
 					rejectReason = 1;
 					break;
-				case "credit expired.":
+				case "Insufficient Credit":
 					rejectReason = 8;
 					break;
 				case "clientaccess expired.":
 					rejectReason = 7;
 					break;
-				case "account expired.":
+				case "Account Expired":
 					rejectReason = 5;
 					break;
 				case "session is in use.":
 					rejectReason = 9;
 					break;
-				case "Maximum concurrent login limit reached.":
+				case "Exceeding Concurrent Connections":
 					rejectReason = 3;
 					break;
 				case "Allowed connection time exceeded. Relogin is not allowed anymore today.":
