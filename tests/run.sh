@@ -4,9 +4,13 @@ set -e
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 dotnet build Melretro.slnx -nologo -v q
+# The registration wizard looks for the installed suite in the system directory, "/" under Mono.
+cp 001_Melretro/bin/Melretro.RADIUS.Common.dll 001_Melretro/bin/Melretro.Radius.Server.Service.exe /
 PIDS=""
 trap 'kill $PIDS 2>/dev/null || true' EXIT
 # --- SQL Server stand-in (database) ---
+python3 stubs/SqlServer/sqlserver.py --fresh --db "${TMPDIR:-/tmp}/RadiusServer-tests.sqlite" & PIDS="$PIDS $!"
+for i in $(seq 30); do python3 -c 'import socket; socket.create_connection(("127.0.0.1", 1433))' 2>/dev/null && break; sleep 1; done
 # --- end SQL Server stand-in ---
 # --- admin site (nginx + fastcgi-mono-server4) ---
 fastcgi-mono-server4 /applications=/:$PWD/006_RalveRen/src /socket=tcp:127.0.0.1:9000 >/dev/null 2>&1 & PIDS="$PIDS $!"
