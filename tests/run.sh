@@ -12,6 +12,11 @@ trap 'kill $PIDS 2>/dev/null || true' EXIT
 python3 stubs/SqlServer/sqlserver.py --fresh --db "${TMPDIR:-/tmp}/RadiusServer-tests.sqlite" & PIDS="$PIDS $!"
 for i in $(seq 30); do python3 -c 'import socket; socket.create_connection(("127.0.0.1", 1433))' 2>/dev/null && break; sleep 1; done
 # --- end SQL Server stand-in ---
+# --- mail server for the service's notifications ---
+export MELRETRO_MAILDIR="${TMPDIR:-/tmp}/melretro-mail"
+rm -rf "$MELRETRO_MAILDIR"
+/usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox "$MELRETRO_MAILDIR" & PIDS="$PIDS $!"
+# --- end mail server ---
 # --- admin site (nginx + fastcgi-mono-server4) ---
 fastcgi-mono-server4 /applications=/:$PWD/006_RalveRen/src /socket=tcp:127.0.0.1:9000 >/dev/null 2>&1 & PIDS="$PIDS $!"
 nginx -p 006_RalveRen/ -c nginx.conf & PIDS="$PIDS $!"

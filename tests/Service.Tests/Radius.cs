@@ -121,12 +121,21 @@ namespace Service.Tests
             }
         }
 
+        public static byte[] Bytes(byte[] reply, int type)
+        {
+            for (int i = 20; i < reply.Length; i += reply[i + 1])
+                if (reply[i] == type) return ByteUtils.ArrayPart(reply, i + 2, reply[i + 1] - 2);
+            return null;
+        }
+
+        public static uint Reply(byte[] reply, int type) { return ByteUtils.Byte2uInt(Bytes(reply, type)); }
+
         /// <summary>The string values of an attribute in a reply.</summary>
         public static List<string> Values(byte[] reply, int type)
         {
             var values = new List<string>();
             for (int i = 20; i < reply.Length; i += reply[i + 1])
-                if (reply[i] == type) values.Add(Encoding.UTF8.GetString(reply, i + 2, reply[i + 1] - 2));
+                if (reply[i] == type) values.Add(Encoding.GetEncoding(28591).GetString(reply, i + 2, reply[i + 1] - 2));
             return values;
         }
     }
