@@ -10,6 +10,13 @@ namespace RalveRen
     {
         protected void Application_Start(object sender, EventArgs e)
         {
+            // Mono's System.Web.Extensions has no ScriptResourceMapping; the site runs without it.
+            try { RegisterScriptMappings(); }
+            catch (TypeLoadException) { }
+        }
+
+        private void RegisterScriptMappings()
+        {
             string jQuery_version = "1.6.4";
             ScriptManager.ScriptResourceMapping.AddDefinition("jquery", new ScriptResourceDefinition
             {

@@ -1,0 +1,4 @@
+<%@ Page Language="C#" %>
+<html>
+<body>Access denied.</body>
+</html>
