@@ -116,5 +116,15 @@ namespace Melretro.RADIUS.Common
             StartsWith = 21,
             EndsWith = 22
         }
+
+        /// <summary>
+        /// Surcharges.SurchargeType: 0 adds the surcharge to both per-minute fees, any other
+        /// value charges it once per call.
+        /// </summary>
+        public enum SurchargeType
+        {
+            PerMinute = 0,
+            PerCall = 1
+        }
     }
 }

@@ -566,6 +566,12 @@ namespace Melretro.RADIUS.Common
                 case Enums.EvaluationType.EndsWith:
                     msgMatch = msgValue.EndsWith(Value);
                     break;
+                case Enums.EvaluationType.Exist:
+                    msgMatch = Attributes[AttribName] != null;
+                    break;
+                case Enums.EvaluationType.NotExist:
+                    msgMatch = Attributes[AttribName] == null;
+                    break;
             }
 
             return msgMatch;

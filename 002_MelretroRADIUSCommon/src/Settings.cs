@@ -20,6 +20,15 @@ namespace Melretro.RADIUS.Common
         private Settings()
         {
             Radius = new RadiusSettings();
+
+            // The default rule is added here, not in RadiusSettings: loading the file appends its
+            // rules to the list that constructor makes, so a rule made there could not be removed.
+            UserNameException ExProxyUser = new UserNameException();
+            ExProxyUser.EvalAttribute = "Tunnel-Client-Endpoint";
+            ExProxyUser.EvalType = Enums.EvaluationType.NotExist;
+            ExProxyUser.EvalValue = "";
+            Radius.UserNameExceptions.Add(ExProxyUser);
+
             Protocol = new ProtocolSettings();
             MPPE = new MPPESettings();
             Notifications = new NotificationSettings();
@@ -161,21 +170,13 @@ namespace Melretro.RADIUS.Common
             #region Constructor
 
             /// <summary>
-            /// Starts with one exception rule: the attribute Tunnel-Client-Endpoint must be absent.
-            /// Its EvalValue is empty and CheckPassword is left true by the UserNameException
-            /// constructor.
+            /// Starts with no exception rule; the Settings constructor adds the default one.
             /// </summary>
             public RadiusSettings()
             {
                 UserNameAttribute = "User-Name";
 
-                UserNameException ExProxyUser = new UserNameException();
-                ExProxyUser.EvalAttribute = "Tunnel-Client-Endpoint";
-                ExProxyUser.EvalType = Enums.EvaluationType.NotExist;
-                ExProxyUser.EvalValue = "";
-
                 UserNameExceptions = new List<UserNameException>();
-                UserNameExceptions.Add(ExProxyUser);
             }
 
             #endregion
