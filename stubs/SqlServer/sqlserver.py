@@ -209,6 +209,8 @@ def rewrite(t):
             continue
         if u == '@@IDENTITY':
             w = 'last_insert_rowid()'
+        elif u == '+' and "'" in (t[i - 1][-1:], nx[-1:]):  # '+' joins strings
+            w = '||'
         elif u == 'ISNULL':
             w = 'IFNULL'
         elif u == 'LEN':
@@ -425,8 +427,8 @@ def read_params(b, p):
             ln = struct.unpack_from('<H', b, p)[0]
             ty, v = 'nvarchar', None if ln == 0xffff else b[p + 2:p + 2 + ln].decode('utf-16-le' if t == 0xe7 else 'cp1252')
             p += 2 + (0 if ln == 0xffff else ln)
-            if v and re.fullmatch(r'\d{1,2}/\d{1,2}/\d{4}', v):  # a date as text, read as us_english does
-                v = datetime.datetime.strptime(v, '%m/%d/%Y')
+            if v and re.fullmatch(r'\d{1,2}/\d{1,2}/\d{4}( \d{1,2}:\d{2}:\d{2})?', v):  # a date as text, read as us_english does
+                v = datetime.datetime.strptime(v, '%m/%d/%Y %H:%M:%S' if ' ' in v else '%m/%d/%Y')
         else:
             size, scale = b[p], b[p + 2] if t in (0x6a, 0x6c) else 0
             p += 3 if t in (0x6a, 0x6c) else 1

@@ -84,7 +84,7 @@ public partial class AutoDel : System.Web.UI.Page
         catch (Exception ex)
         {
             // Any database error goes to the error page with its message URL-encoded.
-            this.Server.Transfer("../Main/error.aspx?message=" + this.Server.UrlEncode(ex.Message));
+            this.Server.Transfer("~/error.aspx?m=" + this.Server.UrlEncode(ex.Message));
         }
 
         // Redirecting through client script lets the response finish before the browser navigates
