@@ -57,7 +57,7 @@ Public Class Dictionary
             While True
                 sLine = MyReader.ReadLine
                 If sLine Is Nothing Then Exit While
-                sLine = Trim(sLine.Replace(vbTab, " "))
+                sLine = Trim(sLine)
                 ' Lines starting with "#" and blank lines are skipped.
                 If Not Left(sLine, 1) = "#" And Not sLine = "" Then
                     Dim attr As Attribute = Nothing
