@@ -9,21 +9,21 @@ namespace Melretro.RADIUS
     /// </summary>
     public class FileTraceListener : TextWriterTraceListener
     {
+        private static readonly string folder = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Logs");
         private readonly string fileName;
 
         public FileTraceListener(string name) : base(OpenFile(name), name)
         {
-            fileName = Path.Combine(LogFolder, name + ".log");
+            fileName = Path.Combine(folder, name + ".log");
         }
 
         public string LogFolder
         {
-            get { return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Logs"); }
+            get { return folder; }
         }
 
         private static StreamWriter OpenFile(string name)
         {
-            string folder = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Logs");
             Directory.CreateDirectory(folder);
             return new StreamWriter(Path.Combine(folder, name + ".log"), true);
         }
