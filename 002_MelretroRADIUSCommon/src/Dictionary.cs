@@ -127,7 +127,7 @@ namespace Melretro.RADIUS.Common {
 
 			StreamReader sr = null;
 			try {
-				sr = new StreamReader (AppDomain.CurrentDomain.BaseDirectory + "dictionary.acc");
+				sr = new StreamReader (Path.Combine (AppDomain.CurrentDomain.BaseDirectory, "dictionary.acc"));
 
 				string l;
 				while ((l = sr.ReadLine ()) != null) {

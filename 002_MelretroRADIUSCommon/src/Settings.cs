@@ -467,7 +467,7 @@ namespace Melretro.RADIUS.Common
         /// </summary>
         private string SettingsFilePath()
         {
-            return AppDomain.CurrentDomain.BaseDirectory + (@"Melretro.RADIUS.Service.exe.config");
+            return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, @"Melretro.RADIUS.Service.exe.config");
         }
 
         /// <summary>

@@ -823,7 +823,7 @@ namespace BusLayer
 			{
 				// If the XML fails to load, the error is logged and an empty document is read.
 				// DocumentElement is then null, so the loop below throws.
-				xDoc.Load(AppDomain.CurrentDomain.BaseDirectory + FileName);
+				xDoc.Load(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, FileName));
 			}
 			catch (XmlException XmlErr)
 			{

@@ -306,7 +306,7 @@ namespace Melretro.RADIUS
         {
             byte busCode = 0;
 
-            string licPath = AppDomain.CurrentDomain.BaseDirectory + ServerConfigures.LicenseFile;
+            string licPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ServerConfigures.LicenseFile);
 
             try
             {
@@ -513,7 +513,7 @@ namespace Melretro.RADIUS
                 else
                 {
                     from = "NasFile.txt";
-                    using (var reader = new StreamReader(AppDomain.CurrentDomain.BaseDirectory + from))
+                    using (var reader = new StreamReader(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, from)))
                     {
                         while (!reader.EndOfStream)
                         {
