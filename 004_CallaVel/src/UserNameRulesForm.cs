@@ -1,6 +1,7 @@
 #region using
 
 using System;
+using System.Collections.Generic;
 using System.ComponentModel;
 using System.Windows.Forms;
 
@@ -26,9 +27,12 @@ namespace CallaVel
             this.gridRules = new DataGridView();
             this.gridRules.Dock = DockStyle.Fill;
             // One row a rule, edited in the settings' own list. The Delete key removes the selected
-            // rows; rules are added with the Add button, as Mono's grid fails on its own new row.
+            // rows from the list itself, as Mono's grid fails to delete several; rules are added
+            // with the Add button, as Mono's grid fails on its own new row.
             this.rules = new BindingList<Settings.UserNameException>(Settings.Instance.Radius.UserNameExceptions);
             this.gridRules.AllowUserToAddRows = false;
+            this.gridRules.AllowUserToDeleteRows = false;
+            this.gridRules.KeyDown += new KeyEventHandler(this.gridRules_KeyDown);
             this.gridRules.DataSource = this.rules;
 
             this.buttonAdd = new Button();
@@ -51,6 +55,23 @@ namespace CallaVel
         private void buttonAdd_Click(object sender, EventArgs e)
         {
             this.rules.AddNew();
+        }
+
+        private void gridRules_KeyDown(object sender, KeyEventArgs e)
+        {
+            if (e.KeyCode != Keys.Delete)
+            {
+                return;
+            }
+            var selected = new List<Settings.UserNameException>();
+            foreach (DataGridViewRow row in this.gridRules.SelectedRows)
+            {
+                selected.Add((Settings.UserNameException)row.DataBoundItem);
+            }
+            foreach (var rule in selected)
+            {
+                this.rules.Remove(rule);
+            }
         }
 
         private void buttonSave_Click(object sender, EventArgs e)

@@ -747,9 +747,8 @@ Public Class RADIUS_Simulator
                 'зануляем RequestAuthenticator
                 ReDim RequestAuthenticator(15)
 
-                ' Start packets carry the passed ID plus one and Stop packets carry it unchanged.
-                ' Example: SendAccStart(41) sends "42", so the matching Stop must be passed 42.
-                If mAcctStatusType = AcctStatusType.Start Then AcctSessionID += 1
+                ' Start and Stop packets carry the passed ID unchanged, so the matching Stop is
+                ' passed the same number as its Start.
 
                 ' Type 44, with length equal to the digit count plus 2. Each digit is one UTF-8
                 ' byte, so the string length equals the byte count. Example: 42 gives {44, 4, "4",

@@ -91,7 +91,12 @@ namespace CallaVel.Tests
                     DataGridView grid = Get<DataGridView>(f, "gridRules");
                     listed = grid.Rows.Count;
                     Get<Button>(f, "buttonAdd").PerformClick();
-                    DataGridViewCellCollection cells = grid.Rows[listed].Cells;
+                    Get<Button>(f, "buttonAdd").PerformClick();
+                    // The Delete key removes the selected rows: the first and last here.
+                    grid.Rows[0].Selected = grid.Rows[listed + 1].Selected = true;
+                    typeof(DataGridView).GetMethod("OnKeyDown", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(grid, new object[] { new KeyEventArgs(Keys.Delete) });
+                    Assert.Equal(listed, grid.Rows.Count);
+                    DataGridViewCellCollection cells = grid.Rows[listed - 1].Cells;
                     cells["EvalAttribute"].Value = "Called-Station-Id";
                     cells["EvalType"].Value = EvaluationType.EqualTo;
                     cells["EvalValue"].Value = "00-11-22";

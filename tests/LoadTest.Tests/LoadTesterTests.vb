@@ -129,6 +129,9 @@ Public Class LoadTesterTests
             ' Acct-Status-Type: Start then Stop.
             Assert.Equal(New Byte() {0, 0, 0, 1}, Attributes(r.Requests(0))(40))
             Assert.Equal(New Byte() {0, 0, 0, 2}, Attributes(r.Requests(1))(40))
+            ' The Start and Stop of one pass carry one Acct-Session-Id.
+            Assert.Equal(Encoding.UTF8.GetBytes("1"), Attributes(r.Requests(0))(44))
+            Assert.Equal(Encoding.UTF8.GetBytes("1"), Attributes(r.Requests(1))(44))
         End Using
     End Sub
 
