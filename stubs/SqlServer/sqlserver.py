@@ -86,7 +86,7 @@ def tokens(text):
 
 def scan(t, j, first=''):
     """End of the statement that starts before j: the next statement keyword outside brackets."""
-    depth = case = 0
+    depth = 0
     values = False
     while j < len(t):
         u = t[j].upper()
@@ -94,10 +94,6 @@ def scan(t, j, first=''):
             depth += 1
         elif u == ')':
             depth -= 1
-        elif u == 'CASE':
-            case += 1
-        elif u == 'END' and case:
-            case -= 1
         elif u == 'VALUES':
             values = True
         elif depth == 0 and (u == ';' or u in STARTS and not (

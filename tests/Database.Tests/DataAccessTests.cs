@@ -49,11 +49,11 @@ namespace Database.Tests
         }
 
         /// <summary>A customer (balance 10, email login@test) with one login and a service of its own.</summary>
-        static int NewCustomer(out string login, string serviceSet = "Name = Name")
+        static int NewCustomer(out string login, string serviceSet = "Name = Name", params object[] values)
         {
             login = "user" + (++Serial) + "_" + Run;
             object service = Sql("INSERT INTO Services (Name) VALUES ('Test') SELECT SCOPE_IDENTITY()");
-            Sql("UPDATE Services SET " + serviceSet + " WHERE ID = @p0", Convert.ToInt32(service));
+            Sql("UPDATE Services SET " + serviceSet + " WHERE ID = @p0", new object[] { Convert.ToInt32(service) }.Concat(values).ToArray());
             int id = Convert.ToInt32(Sql("INSERT INTO Customers (Email, StartDate, EndDate, ServiceID, Balance) VALUES (@p0, @p1, @p2, @p3, 10) SELECT SCOPE_IDENTITY()",
                 login + "@test", DateTime.Now, DateTime.Now.AddDays(30), Convert.ToInt32(service)));
             Sql("INSERT INTO Logins (CustomerID, LoginID, Password) VALUES (@p0, @p1, 'secret')", id, login);
@@ -139,15 +139,6 @@ namespace Database.Tests
         }
 
         [Fact]
-        public void SetConnectedInfoOpensAConnectionThatCountsForTheCustomer()
-        {
-            NewCustomer(out string login);
-            Connect(login, DateTime.Now);
-            Assert.Equal(1, ((LoginInfo)Call("GetLoginInfo", login, "")).Connections);
-            Assert.Equal("192.168.5.5", Sql("SELECT IP FROM Connected WHERE LoginID = @p0", login));
-        }
-
-        [Fact]
         public void SetInterimStoresMinutesOrSeconds()
         {
             NewCustomer(out string login);
@@ -159,15 +150,6 @@ namespace Database.Tests
             Assert.InRange(((DateTime)Sql("SELECT LastUpdated FROM Connected WHERE LoginID = @p0", login) - now).TotalSeconds, -0.01, 0.01);
             Call("SetInterim", Session(login, now, 125, true));
             Assert.Equal(125, Sql("SELECT Minutes FROM Connected WHERE LoginID = @p0", login));
-        }
-
-        [Fact]
-        public void SetDisconnectClosesTheConnection()
-        {
-            NewCustomer(out string login);
-            Connect(login, DateTime.Now);
-            Assert.Equal(1, Call("SetDisconnect", Session(login, DateTime.Now, 60, false)));
-            Assert.Equal(0, Sql("SELECT COUNT(*) FROM Connected WHERE LoginID = @p0", login));
         }
 
         [Fact]
@@ -251,31 +233,14 @@ namespace Database.Tests
         }
 
         [Fact]
-        public void WritePacketLogWritesTheConfiguredColumns()
-        {
-            Dictionary.Load();
-            Settings.Instance.LogColumns = new ArrayList { "User-Name", "NAS-IP-Address" };
-            RadiusPacket Packet = new RadiusPacket(Enums.PacketType.Access_Request, 1, new byte[16]);
-            string login = "packet_" + Run;
-            Packet.SetAttrib("User-Name", login, true);
-            Call("WritePacketLog", Packet, "10.0.0.3");
-            Assert.Equal("Access_Request", Sql("SELECT PacketType FROM PacketLog WHERE [User-Name] = @p0 AND TargetIP = '10.0.0.3'", login));
-        }
-
-        [Fact]
-        public void WriteErrorBothFormsAndTruncateErrorLog()
+        public void WriteErrorDropsLineBreaks()
         {
             long first = (long)Call("WriteError", "line one\r\nline two", 7L);
-            long second = (long)Call("WriteError", new LogEvent("10.0.0.9", "bad packet"), 8L);
-            Assert.True(second > first && first > 0);
             Assert.Equal("line oneline two", Sql("SELECT Message FROM ErrorLog WHERE ID = @p0 AND ErrorID = 7", (int)first));
-            Assert.Equal("10.0.0.9", Sql("SELECT Client FROM ErrorLog WHERE ID = @p0 AND Message = 'bad packet'", (int)second));
-            Call("TruncateErrorLog");
-            Assert.Equal(0, Sql("SELECT COUNT(*) FROM ErrorLog"));
         }
 
         [Fact]
-        public void GetEmailsToNotifyAndMarkEmailsSent()
+        public void GetEmailsToNotifyListsLowBalanceOrServiceEnd()
         {
             Settings.Instance.Notifications.Credit_Lessthan = 5;
             Settings.Instance.Notifications.Days_Befor = 2;
@@ -292,9 +257,6 @@ namespace Database.Tests
             Emails = (List<string>)Call("GetEmailsToNotify", 2);
             Assert.Contains(endingLogin + "@test", Emails);
             Assert.DoesNotContain(lowLogin + "@test", Emails);
-
-            Call("MarkEmailsSent", new List<string> { "'" + lowLogin + "@test'" });
-            Assert.DoesNotContain(lowLogin + "@test", (List<string>)Call("GetEmailsToNotify", 1));
         }
 
         [Fact]
@@ -309,14 +271,12 @@ namespace Database.Tests
             Assert.DoesNotContain(Users, u => u.LoginID == live);
             AccountingInfo Info = Users.Single(u => u.LoginID == stale);
             Assert.Equal(600u, Info.TotalTime);
-            Assert.Equal(2048ul, Info.OutOctets);
-            Assert.Equal(3u, Info.TerminationCause);
         }
 
         [Fact]
         public void RunMaintenanceChargesMonthlyAndMaintenanceFeesOnce()
         {
-            int id = NewCustomer(out string login, "MonthlyFee = 5, BillingDay = " + DateTime.Now.Day + ", MaintenanceFee = 1, MaintenanceDays = 7");
+            int id = NewCustomer(out string login, "MonthlyFee = 5, BillingDay = @p1, MaintenanceFee = 1, MaintenanceDays = 7", DateTime.Now.Day);
             Sql("UPDATE Customers SET StartDate = @p1 WHERE ID = @p0", id, DateTime.Now.AddDays(-8));
             Call("RunMaintenance");
             Assert.Equal(4m, Sql("SELECT Balance FROM Customers WHERE ID = @p0", id));

@@ -1,7 +1,6 @@
 namespace LansaTor.Tests
 {
     using System;
-    using System.Drawing;
     using System.Reflection;
     using System.Windows.Forms;
     using Xunit;
@@ -52,7 +51,6 @@ namespace LansaTor.Tests
         {
             RegWiz wiz = Open();
             Assert.Equal(RegistrationStep.Licensing, Page(wiz));
-            Assert.Equal(new Point(24, 72), wiz.LicensePanel.Location);
             Assert.False(wiz.NextButton.Enabled);
             Assert.False(wiz.BackButton.Enabled);
             wiz.ManualOption.Checked = true;

@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using System.Data.SqlClient;
 using Melretro.RADIUS.Common;
 
@@ -22,15 +23,15 @@ namespace Service.Tests
             }
         }
 
-        /// <summary>A customer with balance 10 and one login (password "secret") on a service of its own.</summary>
-        public static int Customer(out string login, string serviceSet = "Name = Name", string customerSet = "Balance = 10")
+        /// <summary>A customer with balance 10 and one login (password "secret") on a service of its own; values are @p1 on.</summary>
+        public static int Customer(out string login, string serviceSet = "Name = Name", string customerSet = "Balance = 10", params object[] values)
         {
             login = "job" + (++Serial) + "_" + Run;
             int service = Convert.ToInt32(Sql("INSERT INTO Services (Name) VALUES ('Job') SELECT SCOPE_IDENTITY()"));
-            Sql("UPDATE Services SET " + serviceSet + " WHERE ID = @p0", service);
+            Sql("UPDATE Services SET " + serviceSet + " WHERE ID = @p0", new object[] { service }.Concat(values).ToArray());
             int id = Convert.ToInt32(Sql("INSERT INTO Customers (Email, StartDate, EndDate, ServiceID, Balance) VALUES (@p0, @p1, @p2, @p3, 10) SELECT SCOPE_IDENTITY()",
                 login + "@localhost", DateTime.Now, DateTime.Now.AddDays(30), service));
-            Sql("UPDATE Customers SET " + customerSet + " WHERE ID = @p0", id);
+            Sql("UPDATE Customers SET " + customerSet + " WHERE ID = @p0", new object[] { id }.Concat(values).ToArray());
             Sql("INSERT INTO Logins (CustomerID, LoginID, Password) VALUES (@p0, @p1, 'secret')", id, login);
             return id;
         }

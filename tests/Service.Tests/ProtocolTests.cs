@@ -21,7 +21,7 @@ namespace Service.Tests
         {
             Start();
             string row;
-            Db.Customer(out row, "EAPType = " + eapType);
+            Db.Customer(out row, "EAPType = @p1", "Balance = 10", eapType);
             Db.Sql("DELETE FROM Logins WHERE LoginID = @p0", login);
             Db.Sql("UPDATE Logins SET LoginID = @p0, Password = @p1 WHERE LoginID = @p2", login, password, row);
             return login;

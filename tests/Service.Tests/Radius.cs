@@ -112,7 +112,12 @@ namespace Service.Tests
                 try
                 {
                     var remote = new IPEndPoint(IPAddress.Any, 0);
-                    return udp.Receive(ref remote);
+                    var reply = udp.Receive(ref remote);
+                    // The response authenticator covers the request's authenticator and the secret.
+                    var check = (byte[])reply.Clone();
+                    Array.Copy(packet, 4, check, 4, 16);
+                    Xunit.Assert.Equal(Md5(check, Encoding.UTF8.GetBytes(Secret)), ByteUtils.ArrayPart(reply, 4, 16));
+                    return reply;
                 }
                 catch (SocketException)
                 {

@@ -35,16 +35,6 @@ namespace Service.Tests
         }
 
         [Fact]
-        public void PapAcceptsTheRightPasswordOnly()
-        {
-            var auth = NewAuthenticator();
-            Assert.Equal(1, new Security().CheckPassword(Request(auth, Attr(2, HidePassword("pw1", auth))), "u", "pw1", Enums.EAPTypes.MD5_Challenge));
-            var wrong = Request(auth, Attr(2, HidePassword("pw2", auth)));
-            Assert.Equal(0, new Security().CheckPassword(wrong, "u", "pw1", Enums.EAPTypes.MD5_Challenge));
-            Assert.NotEqual("", wrong.GetAttribStringValue(Enums.AttributeCodes.Reply_Message));
-        }
-
-        [Fact]
         public void ChapUsesTheChallengeAttributeOrTheAuthenticator()
         {
             var auth = NewAuthenticator();

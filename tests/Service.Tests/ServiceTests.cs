@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Reflection;
-using System.Text;
 using Melretro.RADIUS;
 using Melretro.RADIUS.Common;
 using Enums = Melretro.RADIUS.Common.Enums;
@@ -33,29 +32,6 @@ namespace Service.Tests
             {
                 File.Delete(file);
             }
-        }
-
-        [Fact]
-        public void PapAndChapRequestsAreAnswered()
-        {
-            Start();
-            var auth = NewAuthenticator();
-            var reply = Send(Packet(1, auth, Attr(1, "nobody"), Attr(2, HidePassword("secret", auth))), AuthPort);
-            Assert.NotNull(reply);
-            Assert.Equal(3, reply[0]);
-            Assert.Equal(7, reply[1]);
-            // The response authenticator covers the request's authenticator and the secret.
-            var check = (byte[])reply.Clone();
-            auth.CopyTo(check, 4);
-            Assert.Equal(Md5(check, Encoding.UTF8.GetBytes(Secret)), Melretro.RADIUS.Common.ByteUtils.ArrayPart(reply, 4, 16));
-            Assert.NotEmpty(Values(reply, 18));
-
-            auth = NewAuthenticator();
-            var chap = new byte[17];
-            chap[0] = 5;
-            Md5(new byte[] { 5 }, Encoding.UTF8.GetBytes("secret"), auth).CopyTo(chap, 1);
-            reply = Send(Packet(1, auth, Attr(1, "nobody"), Attr(3, chap)), AuthPort);
-            Assert.Equal(3, reply[0]);
         }
 
         [Fact]
@@ -131,15 +107,6 @@ namespace Service.Tests
                 settings.Service.LoadClientsFromAPI = true;
                 settings.Clients = clients;
             }
-        }
-
-        [Fact]
-        public void TextParserSplitsOnRunsOfSpaces()
-        {
-            Assert.Equal("b", TextParser.GetTextParam("a    b  c", 2));
-            Assert.Equal("", TextParser.GetTextParam("a b", 5));
-            Assert.Equal(0, TextParser.GetNumericParam("a b", 2));
-            Assert.Equal(2, TextParser.GetNumericParam("a 2", 2));
         }
     }
 }

@@ -141,7 +141,7 @@ namespace Web.Tests
             Assert.Contains("Existing LoginID cannot be re-created: " + second + "101<br>", page);
             foreach (string serial in new[] { "100", "101" })
             {
-                int id = Count("SELECT ID FROM Customers WHERE LName = @id AND FName = 'Gen' AND CompanyID = " + company, "Cust" + serial);
+                int id = Convert.ToInt32(Browser.Sql("SELECT ID FROM Customers WHERE LName = @id AND FName = 'Gen' AND CompanyID = @c", "@id", "Cust" + serial, "@c", company));
                 Assert.Equal(5m, Convert.ToDecimal(Browser.Sql("SELECT Balance FROM Customers WHERE ID = @id", "@id", id)));
                 Assert.Equal(DateTime.Today.AddDays(30), Convert.ToDateTime(Browser.Sql("SELECT EndDate FROM Customers WHERE ID = @id", "@id", id)));
                 string password = (string)Browser.Sql("SELECT Password FROM Logins WHERE LoginID = @id", "@id", first + serial);
@@ -164,7 +164,7 @@ namespace Web.Tests
             Generate("Beginning", "FirstName", "Password", "7", prefix, "");
             foreach (string serial in new[] { "7", "8" })
             {
-                int id = Count("SELECT ID FROM Customers WHERE FName = @id AND LName = 'Cust' AND CompanyID = " + company, serial + "Gen");
+                int id = Convert.ToInt32(Browser.Sql("SELECT ID FROM Customers WHERE FName = @id AND LName = 'Cust' AND CompanyID = @c", "@id", serial + "Gen", "@c", company));
                 string login = (string)Browser.Sql("SELECT LoginID FROM Logins WHERE CustomerID = @id", "@id", id);
                 Assert.Equal(Browser.Sql("SELECT Password FROM Logins WHERE CustomerID = @id", "@id", id) + prefix, login);
             }
@@ -201,7 +201,7 @@ namespace Web.Tests
             b.Get("Customers/AutoDel.aspx");
             foreach (string choice in new[] { "starts with", "ends with", "contains" })
                 b.Post(F + "optFirst", choice, F + "txtFirstName", core, F + "optLast", "ends with", F + "txtLastName", "oe", F + "btnSubmit", "Delete");
-            Assert.Equal(0, Count("SELECT COUNT(*) FROM Customers WHERE ID IN (@id, " + ends + ", " + contains + ")", starts));
+            Assert.Equal(0, Convert.ToInt32(Browser.Sql("SELECT COUNT(*) FROM Customers WHERE ID IN (@id, @e, @c)", "@id", starts, "@e", ends, "@c", contains)));
             Assert.Equal(1, Count("SELECT COUNT(*) FROM Customers WHERE ID = @id", elsewhere));
 
             b.Post(F + "optFirst", "contains", F + "txtFirstName", "%", F + "optLast", "contains", F + "txtLastName", "", F + "btnSubmit", "Delete");
