@@ -22,6 +22,7 @@ fastcgi-mono-server4 /applications=/:$PWD/006_RalveRen/src /socket=tcp:127.0.0.1
 nginx -p 006_RalveRen/ -c nginx.conf & PIDS="$PIDS $!"
 for i in $(seq 60); do curl -sf -o /dev/null http://127.0.0.1:8080/login.aspx && break; sleep 1; done
 # --- end admin site ---
-for t in tests/*/bin/*.Tests.dll; do
-    xvfb-run -a mono "$(dirname "$t")/xunit.console.exe" "$t" -parallel none -noappdomain
-done
+# One X server for all test assemblies.
+xvfb-run -a sh -c 'set -e; for t in tests/*/bin/*.Tests.dll; do
+    mono "$(dirname "$t")/xunit.console.exe" "$t" -parallel none -noappdomain
+done'
