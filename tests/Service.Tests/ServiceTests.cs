@@ -1,8 +1,12 @@
 using System;
 using System.IO;
+using System.Net;
+using System.Net.Sockets;
 using System.Reflection;
+using System.Threading;
 using Melretro.RADIUS;
 using Melretro.RADIUS.Common;
+using Melretro.RADIUS.Listeners;
 using Enums = Melretro.RADIUS.Common.Enums;
 using Xunit;
 using static Service.Tests.Radius;
@@ -52,6 +56,21 @@ namespace Service.Tests
             Assert.Null(Send(badAuthenticator, AcctPort, wait: 700));
             Assert.Null(Send(good, AuthPort, "127.0.0.2", 700));
             Assert.NotNull(Send(good, AuthPort));
+        }
+
+        [Fact]
+        public void ListenerStopsWithAReceivePending()
+        {
+            Start();
+            var listener = new UdpListener(21816);
+            var thread = new Thread(listener.Run);
+            thread.Start();
+            Thread.Sleep(300);
+            listener.Stop();
+            Assert.True(thread.Join(5000));
+            // The pending receive ends on a pool thread once the socket is closed.
+            Thread.Sleep(500);
+            new UdpClient(new IPEndPoint(IPAddress.Loopback, 21816)).Close();
         }
 
         [Fact]

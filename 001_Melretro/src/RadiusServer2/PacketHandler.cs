@@ -214,13 +214,16 @@ namespace RadiusServer2
 						{
 							byte[] localAddress = ((IPEndPoint)socket.LocalEndPoint).Address.GetAddressBytes();
 							uint requestId = ByteUtils.Byte2uInt(ByteUtils.ArrayPart(classValue, 4, 4));
-							if (ByteUtils.AreEqual(localAddress, classValue) || (pendingRequests.ContainsKey(requestId) == false))
+							lock (pendingRequests)
 							{
-								Utilities.WriteTraceLogError(new LogEvent((IPEndPoint)remoteEndPoint, "Invalid incoming response!"));
-								return;
+								if (!ByteUtils.AreEqual(localAddress, ByteUtils.ArrayPart(classValue, 0, 4)) || (pendingRequests.ContainsKey(requestId) == false))
+								{
+									Utilities.WriteTraceLogError(new LogEvent((IPEndPoint)remoteEndPoint, "Invalid incoming response!"));
+									return;
+								}
+								proxyContext = pendingRequests[requestId];
+								pendingRequests.Remove(requestId);
 							}
-							proxyContext = pendingRequests[requestId];
-							pendingRequests.Remove(requestId);
 							Array.Copy(proxyContext.StateBlock, 0, authData, 4, 16);
 						}
 						else
@@ -524,19 +527,24 @@ namespace RadiusServer2
 				packet.SetAttrib(Melretro.RADIUS.Common.Enums.AttributeCodes.User_Password, Security.EncryptPass(ByteUtils.StringToByte(password), packet.Client.SecretBytes, packet.Authenticator), true);
 			}
 
-			requestCounter++;
-			if (requestCounter == 2147483647)
-			{
-				requestCounter = 1;
-			}
-			pendingRequests.Remove(requestCounter);
+			uint requestId;
 			var context = new CipherModel.CipherContext(((IPEndPoint)remoteEndPoint).Address.GetAddressBytes(), ((IPEndPoint)remoteEndPoint).Port, packet.Authenticator);
-			pendingRequests.Add(requestCounter, context);
+			lock (pendingRequests)
+			{
+				requestCounter++;
+				if (requestCounter == 2147483647)
+				{
+					requestCounter = 1;
+				}
+				pendingRequests.Remove(requestCounter);
+				pendingRequests.Add(requestCounter, context);
+				requestId = requestCounter;
+			}
 
 			byte[] localAddress = ((IPEndPoint)socket.LocalEndPoint).Address.GetAddressBytes();
 			localAddress = ByteUtils.RedimPreserve(localAddress, 4);
 			byte[] classValue;
-			classValue = ByteUtils.MergeArrays(new Array[] { localAddress, ByteUtils.Int2Byte(Convert.ToInt32(requestCounter)) });
+			classValue = ByteUtils.MergeArrays(new Array[] { localAddress, ByteUtils.Int2Byte(Convert.ToInt32(requestId)) });
 			packet.SetAttrib(Melretro.RADIUS.Common.Enums.AttributeCodes.Class, classValue, false);
 
 			SendPacket(packet, (Melretro.RADIUS.Common.Enums.PacketType)Enum.Parse(typeof(Melretro.RADIUS.Common.Enums.PacketType), packet.Code.ToString()), (IPEndPoint)target);
@@ -561,25 +569,29 @@ namespace RadiusServer2
 				return;
 			}
 
-			requestCounter++;
-			if (requestCounter == 2147483647)
-			{
-				requestCounter = 1;
-			}
-
-			pendingRequests.Remove(requestCounter);
+			uint requestId;
 			var context = new CipherModel.CipherContext(((IPEndPoint)remoteEndPoint).Address.GetAddressBytes(), ((IPEndPoint)remoteEndPoint).Port, packet.Authenticator);
-			pendingRequests.Add(requestCounter, context);
+			lock (pendingRequests)
+			{
+				requestCounter++;
+				if (requestCounter == 2147483647)
+				{
+					requestCounter = 1;
+				}
+				pendingRequests.Remove(requestCounter);
+				pendingRequests.Add(requestCounter, context);
+				requestId = requestCounter;
+			}
 
 			byte[] localAddress = ((IPEndPoint)socket.LocalEndPoint).Address.GetAddressBytes();
 			localAddress = ByteUtils.RedimPreserve(localAddress, 4);
 			byte[] classValue;
-			classValue = ByteUtils.MergeArrays(new Array[] { localAddress, ByteUtils.Int2Byte(Convert.ToInt32(requestCounter)) });
+			classValue = ByteUtils.MergeArrays(new Array[] { localAddress, ByteUtils.Int2Byte(Convert.ToInt32(requestId)) });
 			packet.SetAttrib(Melretro.RADIUS.Common.Enums.AttributeCodes.Class, classValue, false);
 
 			Array.Clear(packet.Authenticator, 0, 16);
 			SendPacket(packet, (Melretro.RADIUS.Common.Enums.PacketType)Enum.Parse(typeof(Melretro.RADIUS.Common.Enums.PacketType), packet.Code.ToString()), (IPEndPoint)target);
-			pendingRequests[requestCounter].StateBlock = packet.Authenticator;
+			context.StateBlock = packet.Authenticator;
 		}
 
 

@@ -93,11 +93,12 @@ namespace Melretro.RADIUS
             try
             {
                 // Set before the listeners are stopped so the startup loop in ThreadMain stops
-                // retrying. A pass already in progress can still finish and start its listeners.
+                // retrying and starts no listeners after them.
                 stopping = true;
 
-                foreach (var networkHandler in listeners)
-                    networkHandler.Stop();
+                lock (listeners)
+                    foreach (var networkHandler in listeners)
+                        networkHandler.Stop();
 
                 CloseTraceListeners(false);
                 Settings.Instance.LogMessage("Melretro RADIUS Authentication service stopped successfully.", EventLogEntryType.Information);
@@ -222,15 +223,21 @@ namespace Melretro.RADIUS
                         // Listeners are created only after every load has succeeded. On a failed
                         // pass no ports are added, so a later pass does not find listeners left
                         // over from it.
-                        AddPorts(Settings.Instance.Network.Auth_Ports);
-                        AddPorts(Settings.Instance.Network.Acct_Ports);
-
-                        foreach (var networkHandler in listeners)
+                        // Under the lock OnStop stops them, so a stop that came first starts none.
+                        lock (listeners)
                         {
-                            var thread = new Thread(networkHandler.Run);
-                            thread.Name = "Network Thread " + networkHandler.GetPort();
-                            thread.Start();
+                            if (stopping)
+                                break;
+                            AddPorts(Settings.Instance.Network.Auth_Ports);
+                            AddPorts(Settings.Instance.Network.Acct_Ports);
 
+                            foreach (var networkHandler in listeners)
+                            {
+                                var thread = new Thread(networkHandler.Run);
+                                thread.Name = "Network Thread " + networkHandler.GetPort();
+                                thread.Start();
+
+                            }
                         }
                         // Breaking here leaves attempt below retryAttempt, which is how the code
                         // after the loop tells success from giving up.
@@ -238,7 +245,7 @@ namespace Melretro.RADIUS
                     }
                     attempt++;
                     Settings.Instance.LogMessage("An error ocurred trying to initialize the server. " +
-                        String.Format("waiting {0} seconds to attempt {1} of {2} to start server...", suspended.Seconds, attempt, retryAttempt), EventLogEntryType.Warning);
+                        String.Format("waiting {0} seconds to attempt {1} of {2} to start server...", suspended.TotalSeconds, attempt, retryAttempt), EventLogEntryType.Warning);
                     Thread.Sleep(suspended);
                     // Cleared after the sleep so the next pass starts without the earlier failure.
                     // The loaders only ever set this field on failure.
@@ -250,7 +257,7 @@ namespace Melretro.RADIUS
                         Utilities.GetAllErrorMessages(ex), EventLogEntryType.Error);
                     attempt++;
                     Settings.Instance.LogMessage("An error ocurred trying to initialize the server. " +
-                        String.Format("waiting {0} seconds to attempt {1} of {2} to start server...", suspended.Seconds, attempt, retryAttempt), EventLogEntryType.Warning);
+                        String.Format("waiting {0} seconds to attempt {1} of {2} to start server...", suspended.TotalSeconds, attempt, retryAttempt), EventLogEntryType.Warning);
                     Thread.Sleep(suspended);
                     Settings.Instance.LoadException = null;
                 }

@@ -50,10 +50,10 @@ try
 {
 while (!GetStopped())
 {
-ReceiveDone.Reset();
 context = new ReceiveContext(client, remoteEndPoint);
 client.BeginReceive(new System.AsyncCallback(OnReceive), context);
 ReceiveDone.WaitOne();
+ReceiveDone.Reset();
 }
 }
 catch (System.Threading.ThreadInterruptedException)
@@ -73,7 +73,11 @@ Melretro.RADIUS.Common.Settings.Instance.LogMessage(message, System.Diagnostics.
 client.Close();
 client = new System.Net.Sockets.UdpClient(localEndPoint);
 }
-catch { }
+catch (System.Exception createError)
+{
+Melretro.RADIUS.Common.Settings.Instance.LogMessage("خطا در ایجاد شنونده رادیوس برای پورت " + localEndPoint.ToString() + "\r\n" + Melretro.RADIUS.Common.Utilities.GetAllErrorMessages(createError), System.Diagnostics.EventLogEntryType.Error);
+return;
+}
 finally
 {
 ReceiveDone.Reset();
@@ -100,6 +104,7 @@ try
 data = client.EndReceive(result, ref remoteEndPoint);
 }
 catch (System.Threading.ThreadInterruptedException) { return; }
+catch (System.ObjectDisposedException) { return; }
 catch (System.Net.Sockets.SocketException socketError)
 {
 Melretro.RADIUS.Common.Settings.Instance.LogMessage(Melretro.RADIUS.Common.Utilities.GetAllErrorMessages(socketError), System.Diagnostics.EventLogEntryType.Error);
