@@ -22,7 +22,7 @@ fastcgi-mono-server4 /applications=/:$PWD/006_RalveRen/src /socket=tcp:127.0.0.1
 nginx -p 006_RalveRen/ -c nginx.conf & PIDS="$PIDS $!"
 for i in $(seq 60); do curl -sf -o /dev/null http://127.0.0.1:8080/login.aspx && break; sleep 1; done
 # --- end admin site ---
-# One X server for all test assemblies.
-xvfb-run -a sh -c 'set -e; for t in tests/*/bin/*.Tests.dll; do
+# One X server for all test assemblies; -noreset keeps it from resetting when a test closes its last window.
+xvfb-run -a -s '-screen 0 1280x1024x24 -noreset' sh -c 'set -e; for t in tests/*/bin/*.Tests.dll; do
     mono "$(dirname "$t")/xunit.console.exe" "$t" -parallel none -noappdomain
 done'

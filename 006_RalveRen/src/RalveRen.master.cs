@@ -44,7 +44,7 @@ namespace RalveRen
 
             litVersion.Text = "V " + System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString();
 
-            if (Request.UserAgent.IndexOf("AppleWebKit") > 0)
+            if (Request.UserAgent != null && Request.UserAgent.IndexOf("AppleWebKit") > 0)
             {
                 Request.Browser.Adapters.Clear();
             }

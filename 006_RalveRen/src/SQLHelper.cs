@@ -26,6 +26,16 @@ namespace RalveRen
             return affectedRows;
         }
 
+        public static int ExecuteNonQuery(SqlTransaction transaction, string commandText, SqlParameter[] parameters)
+        {
+            using (SqlCommand cmd = new SqlCommand(commandText, transaction.Connection, transaction))
+            {
+                cmd.CommandType = CommandType.Text;
+                if (parameters != null) cmd.Parameters.AddRange(parameters);
+                return cmd.ExecuteNonQuery();
+            }
+        }
+
         public static T ExecuteScalar<T>(string connectionString, string commandText)
         {
             if (String.IsNullOrEmpty(connectionString)) throw new ArgumentNullException("connectionString");

@@ -54,10 +54,10 @@ namespace RalveRen
                     {
                         server = "server=" + this.Context.Parameters["server"].Trim();
 
-                        if (!string.IsNullOrEmpty(this.Context.Parameters["port"].Trim()) &&
-                            this.Context.Parameters["port"].Trim() != "1433")
+                        string port = (this.Context.Parameters["port"] ?? "").Trim();
+                        if (!string.IsNullOrEmpty(port) && port != "1433")
                         {
-                            server += ":" + this.Context.Parameters["port"].Trim();
+                            server += "," + port;
                         }
 
                         connectionPlaceholders[c] = server;

@@ -4,8 +4,9 @@
 A small TDS 7.4 endpoint that Mono's System.Data.SqlClient talks to unchanged. Every batch,
 parameterised text (sp_executesql) and stored-procedure call is handed to SQLite after the
 T-SQL is rewritten; the procedures of the schema script run in a small interpreter (DECLARE,
-SET, SELECT @x = ..., IF/ELSE, BEGIN/END, RETURN). It knows only the constructs that the
-project's SQL and 003_BusLayer/sql/Schema.sql use.
+SET, SELECT @x = ..., IF/ELSE, BEGIN/END, RETURN). A transaction holds the database for its
+connection until it ends. It knows only the constructs that the project's SQL and
+003_BusLayer/sql/Schema.sql use.
 
     python3 stubs/SqlServer/sqlserver.py [--port 1433] [--db FILE] [--fresh]
 
@@ -228,7 +229,8 @@ class Db:
     def __init__(self, path):
         self.con = sqlite3.connect(path, detect_types=sqlite3.PARSE_DECLTYPES,
                                    isolation_level=None, check_same_thread=False)
-        self.lock = threading.Lock()
+        # Reentrant: a transaction holds it from BEGIN to COMMIT or ROLLBACK across its requests.
+        self.lock = threading.RLock()
         self.con.execute('CREATE TABLE IF NOT EXISTS __procs (name TEXT PRIMARY KEY, body TEXT)')
         self.procs = {}
         for name, body in self.con.execute('SELECT name, body FROM __procs'):
@@ -442,6 +444,7 @@ def read_params(b, p):
 # collation, LOGINACK (TDS 7.4, "Microsoft SQL Server" 13.0.6000), DONE; PRELOGIN: no encryption
 LOGIN = (bytes.fromhex('e3080007050904d0003400ad32000174000004') + bname('Microsoft SQL Server') +
          bytes.fromhex('0d001770') + done(0xfd, 0))
+TXID = bytes.fromhex('0100000000000000')
 PRELOGIN = bytes.fromhex('00000b00060100110001ff0d001770000002')
 
 
@@ -462,6 +465,7 @@ class Handler(socketserver.BaseRequestHandler):
             self.request.sendall(struct.pack('>BBHHBB', 4, last, len(part) + 8, 0, 1, 0) + part)
 
     def handle(self):
+        self.tx = False
         try:
             while True:
                 body, status = b'', 0
@@ -471,7 +475,9 @@ class Handler(socketserver.BaseRequestHandler):
                     body += self.read(length - 8)
                 self.send(self.answer(kind, body))
         except (EOFError, ConnectionError):
-            pass
+            if self.tx:
+                self.server.db.con.execute('ROLLBACK')
+                self.server.db.lock.release()
 
     def answer(self, kind, b):
         if kind == 0x12:
@@ -483,6 +489,18 @@ class Handler(socketserver.BaseRequestHandler):
         db = self.server.db
         with db.lock:
             try:
+                if kind == 0x0e:
+                    # transaction manager request: 5 begin, 7 commit, 8 rollback
+                    code = struct.unpack_from('<H', b, p)[0]
+                    if code == 5:
+                        db.con.execute('BEGIN')
+                        db.lock.acquire()
+                        self.tx = True
+                        return b'\xe3\x0b\x00\x08\x08' + TXID + b'\x00' + done(0xfd, 0)
+                    db.con.execute('COMMIT' if code == 7 else 'ROLLBACK')
+                    db.lock.release()
+                    self.tx = False
+                    return b'\xe3\x0b\x00' + bytes([9 if code == 7 else 10]) + b'\x00\x08' + TXID + done(0xfd, 0)
                 if kind == 0x01:
                     db.batch(b[p:].decode('utf-16-le'), {}, out)
                     return results(out, 0xfd) + done(0xfd, 0)

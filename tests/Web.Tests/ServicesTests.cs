@@ -92,6 +92,10 @@ namespace Web.Tests
 
             Save("txtName", "Plan B", "radBillingMode", "Credit", "txtSignUpFee", "2");
             Assert.Equal("Plan B", Browser.Sql("SELECT Name FROM Services WHERE ID = @id AND BillingModel = 0 AND SignupFee = 2 AND MinuteFee = 0.0125", "@id", id));
+            // An emptied optional field passes its validator and is saved as 0.
+            Save("txtMaintenanceFee", "");
+            Assert.Contains("Saved successfully.", b.Page);
+            Assert.Equal(0m, Convert.ToDecimal(Browser.Sql("SELECT MaintenanceFee FROM Services WHERE ID = @id", "@id", id)));
             b.Post(F + "btnDelete", "Delete");
             Assert.Equal("/Services/default.aspx", b.Url.AbsolutePath);
             Assert.DoesNotContain("edit.aspx?ID=" + id + "\"", b.Page);
@@ -124,6 +128,10 @@ namespace Web.Tests
             b.Click("Delete All");
             Assert.Equal(0, Rows("editAttrib.aspx"));
             Assert.Equal(2, Convert.ToInt32(Browser.Sql("SELECT COUNT(*) FROM CustomAttribs WHERE ServiceID = @id AND ISNULL(PeriodID, 2) = 2", "@id", id)));
+            // With neither a service nor a customer named, Delete All has nothing of its own.
+            b.Get("Services/Attribs.aspx");
+            b.Click("Delete All");
+            Assert.Equal(1, Convert.ToInt32(Browser.Sql("SELECT COUNT(*) FROM CustomAttribs WHERE ServiceID = @id AND PeriodID IS NULL", "@id", id)));
         }
 
         [Fact]

@@ -87,6 +87,10 @@ namespace Web.Tests
             b.Post(f + "1", user, f + "2", "pw", f + "3", "New One", f + "4", "0", "__EVENTTARGET", f + "7");
             Assert.Equal("/Operators/default.aspx", b.Url.AbsolutePath);
             string link = Regex.Match(b.Page, "href=\"(edit.aspx\\?ID=\\d+)\">" + user + "<").Groups[1].Value;
+            // A second operator of the same user ID fails, and the failure shows.
+            b.Get("Operators/edit.aspx");
+            b.Post(f + "1", user, f + "2", "pw", f + "3", "Twin", f + "4", "0", "__EVENTTARGET", f + "7");
+            Assert.Equal("/error.aspx", b.Url.AbsolutePath);
 
             b.Get("Operators/" + link);
             Assert.Contains("<td>New One</td>", b.Page);
@@ -130,6 +134,12 @@ namespace Web.Tests
                 Assert.Equal("Error!", b.Text("ctl00_contents_lblStatus"));
                 Assert.StartsWith("Error: ", b.Text("ctl00_contents_lblError"));
             }
+            // Another operator's change of server leaves this page's server as it was.
+            Browser other = Admin();
+            other.Get("Server/Commands.aspx");
+            other.Post("ctl00$contents$txtServerName", "elsewhere", "ctl00$contents$butChangeServer", "x");
+            b.Post("ctl00$contents$txtServerName", ".", "ctl00$contents$butRefresh", "x");
+            Assert.Contains("value=\".\" name=\"ctl00$contents$txtServerName\"", b.Page);
             b.Post("ctl00$contents$butViewLog", "View Log");
             Assert.Equal("/Server/viewlog.aspx", b.Url.AbsolutePath);
         }

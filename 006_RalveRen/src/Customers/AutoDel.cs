@@ -79,7 +79,14 @@ public partial class AutoDel : System.Web.UI.Page
 
         try
         {
-            SQLHelper.ExecuteNonQuery(Utility.GetConnectionString(), SQLString, sqlParameters);
+            // One transaction, so a failed delete leaves every table as it was.
+            using (SqlConnection cn = new SqlConnection(Utility.GetConnectionString()))
+            {
+                cn.Open();
+                SqlTransaction transaction = cn.BeginTransaction();
+                SQLHelper.ExecuteNonQuery(transaction, SQLString, sqlParameters);
+                transaction.Commit();
+            }
         }
         catch (Exception ex)
         {

@@ -52,18 +52,22 @@ namespace RalveRen.Operators
 
         protected void DetailsView1_OnItemInserted(object sender, DetailsViewInsertedEventArgs e)
         {
-           // Every successful insert, update or delete returns to the list page.
-           Response.Redirect("default.aspx");
+           // Every successful insert, update or delete returns to the list page; a failed one
+           // leaves its exception to the page.
+           if (e.Exception == null)
+               Response.Redirect("default.aspx");
         }
 
         protected void DetailsView1_OnItemUpdated(object sender, DetailsViewUpdatedEventArgs e)
         {
-            Response.Redirect("default.aspx");
+            if (e.Exception == null)
+                Response.Redirect("default.aspx");
         }
 
         protected void DetailsView1_OnItemDeleted(object sender, DetailsViewDeletedEventArgs e)
         {
-            Response.Redirect("default.aspx");
+            if (e.Exception == null)
+                Response.Redirect("default.aspx");
         }
     }
 }

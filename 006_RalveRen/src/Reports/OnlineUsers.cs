@@ -29,11 +29,11 @@ namespace RalveRen.Reports
             }
         }
 
-        protected override void OnPreRender(EventArgs e)
+        protected override void OnPreRenderComplete(EventArgs e)
         {
-            base.OnPreRender(e);
-            // Counted in PreRender so the figure reflects the grid after any rebind done by the
-            // click handlers.
+            base.OnPreRenderComplete(e);
+            // Counted once every control has had its PreRender, so the figure reflects the grid
+            // after its own bind and any rebind done by the click handlers.
             lblNumLogins.Text = GridView1.Rows.Count.ToString();
         }
 

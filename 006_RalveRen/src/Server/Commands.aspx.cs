@@ -12,7 +12,7 @@ namespace RalveRen.Server
 {
     public class Commands : System.Web.UI.Page
     {
-        static ServiceController Service;
+        ServiceController Service;
 
         protected HyperLink lnkHelp;
         protected Panel pnlDefault;
@@ -37,6 +37,22 @@ namespace RalveRen.Server
             if (!IsPostBack) {
                 ConnectToServer ();
             }
+            else {
+                // Each request has its own controller, for the server the page showed.
+                try {
+                    Service = new ServiceController ("Melretro RADIUS Server", txtServerName.Text);
+                }
+                catch (Exception ex) {
+                    lblError.Text = "Error: " + ex.Message;
+                    lblError.Visible = true;
+                }
+            }
+        }
+
+        protected override void OnUnload (EventArgs e)
+        {
+            if (Service != null) Service.Dispose ();
+            base.OnUnload (e);
         }
 
         //--------------------------------------
@@ -125,6 +141,7 @@ namespace RalveRen.Server
         /// </summary>
         private void ConnectToServer ()
         {
+            if (Service != null) Service.Dispose ();
             try {
                 Service = new ServiceController ("Melretro RADIUS Server", txtServerName.Text);
             }

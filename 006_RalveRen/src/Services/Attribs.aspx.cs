@@ -22,12 +22,17 @@ namespace RalveRen.Services
 
         protected void lnkDeleteAll_Click(object sender, EventArgs e)
         {
+            // Without a service or a customer the page has no records of its own to delete.
+            if (string.IsNullOrEmpty(Request["ServiceID"]) && string.IsNullOrEmpty(Request["CustomerID"]))
+                return;
+
             string sql = "DELETE FROM CustomAttribs WHERE 1=1 ";
             List<SqlParameter> parameters = new List<SqlParameter>();
+            parameters.Add(new SqlParameter("@CompanyID", ((Operator)Session["Operator"]).CompanyID));
 
             if (!string.IsNullOrEmpty(Request["ServiceID"]))
             {
-                sql += " AND ServiceID = @ServiceID";
+                sql += " AND ServiceID = @ServiceID AND ServiceID IN (SELECT ID FROM Services WHERE CompanyID = @CompanyID)";
                 parameters.Add(new SqlParameter("@ServiceID", Request["ServiceID"]));
             }
 
@@ -43,7 +48,7 @@ namespace RalveRen.Services
 
             if (!string.IsNullOrEmpty(Request["CustomerID"]))
             {
-                sql += " AND CustomerID = @CustomerID";
+                sql += " AND CustomerID = @CustomerID AND CustomerID IN (SELECT ID FROM Customers WHERE CompanyID = @CompanyID)";
                 parameters.Add(new SqlParameter("@CustomerID", Request["CustomerID"]));
             }
 

@@ -59,6 +59,7 @@ namespace RalveRen.Services
                 {
                     lblMessage.Text = "Invalid file format in line " + lineNum.ToString();
                     lblMessage.Visible = true;
+                    sr.Close();
                     return;
                 }
                 //make sure the second part is a number
@@ -66,6 +67,7 @@ namespace RalveRen.Services
                 if (!Decimal.TryParse(ss[1].Trim(), out price)) {
                     lblMessage.Text = "Invalid file format in line " + lineNum.ToString();
                     lblMessage.Visible = true;
+                    sr.Close();
                     return;
                 }
 
@@ -74,39 +76,45 @@ namespace RalveRen.Services
             }
             sr.Close();
 
-            //delete all of the current prices
+            //delete all of the current prices; the new ones replace them in one transaction
             string sql = "";
-            if (prices.Count > 0)
+            using (SqlConnection cn = new SqlConnection(Utility.GetConnectionString()))
             {
-                //delete all
-                sql = "Delete From VoIPPrices where ServiceID = @ServiceID";
-                SqlParameter [] dps = new SqlParameter[1];
-                dps [0] = new SqlParameter ("@ServiceID", SqlDbType.Int);
-                dps [0].Value = Request ["ServiceID"];
-                SQLHelper.ExecuteNonQuery(Utility.GetConnectionString(), sql, dps);
-            }
-            else{
-                //show an error message
-                lblMessage.Text = "File was empty.";
-                lblMessage.Visible = true;
-                return;
-            }
+                cn.Open();
+                SqlTransaction transaction = cn.BeginTransaction();
+                if (prices.Count > 0)
+                {
+                    //delete all
+                    sql = "Delete From VoIPPrices where ServiceID = @ServiceID";
+                    SqlParameter [] dps = new SqlParameter[1];
+                    dps [0] = new SqlParameter ("@ServiceID", SqlDbType.Int);
+                    dps [0].Value = Request ["ServiceID"];
+                    SQLHelper.ExecuteNonQuery(transaction, sql, dps);
+                }
+                else{
+                    //show an error message
+                    lblMessage.Text = "File was empty.";
+                    lblMessage.Visible = true;
+                    return;
+                }
 
-            //now add all of our prices in
-            foreach (string k in prices.Keys)
-            {
+                //now add all of our prices in
+                foreach (string k in prices.Keys)
+                {
 
-                sql = "INSERT INTO VoIPPrices (ServiceID,CountryCode,Price) " +
-                    "Values (@ServiceID,@CountryCode,@Price)";
-                SqlParameter [] ps = new SqlParameter[3];
-                ps [0] = new SqlParameter ("@ServiceID", SqlDbType.Int);
-                ps [0].Value = Request ["ServiceID"];
-                ps [1] = new SqlParameter ("@CountryCode", SqlDbType.VarChar, 20);
-                ps [1].Value = k;
-                ps [2] = new SqlParameter ("@Price", SqlDbType.Decimal);
-                ps [2].Value = prices [k];
+                    sql = "INSERT INTO VoIPPrices (ServiceID,CountryCode,Price) " +
+                        "Values (@ServiceID,@CountryCode,@Price)";
+                    SqlParameter [] ps = new SqlParameter[3];
+                    ps [0] = new SqlParameter ("@ServiceID", SqlDbType.Int);
+                    ps [0].Value = Request ["ServiceID"];
+                    ps [1] = new SqlParameter ("@CountryCode", SqlDbType.VarChar, 20);
+                    ps [1].Value = k;
+                    ps [2] = new SqlParameter ("@Price", SqlDbType.Decimal);
+                    ps [2].Value = prices [k];
              
-                SQLHelper.ExecuteNonQuery (Utility.GetConnectionString (), sql, ps);
+                    SQLHelper.ExecuteNonQuery (transaction, sql, ps);
+                }
+                transaction.Commit();
             }
             Response.Redirect("VoIPPrices.aspx?ServiceID=" + Request["ServiceID"]);
         }

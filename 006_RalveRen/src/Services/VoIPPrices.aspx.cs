@@ -32,10 +32,11 @@ namespace RalveRen.Services
 
         protected void lnkDeleteAll_Click(object sender, EventArgs e)
         {
-            string sql = "Delete From VoIPPrices where ServiceID = @ServiceID";
-            SqlParameter[] ps = new SqlParameter[1];
+            string sql = "Delete From VoIPPrices where ServiceID = @ServiceID AND ServiceID IN (SELECT ID FROM Services WHERE CompanyID = @CompanyID)";
+            SqlParameter[] ps = new SqlParameter[2];
             ps[0] = new SqlParameter("@ServiceID", SqlDbType.Int);
             ps[0].Value = Request["ServiceID"];
+            ps[1] = new SqlParameter("@CompanyID", ((Operator)Session["Operator"]).CompanyID);
             SQLHelper.ExecuteNonQuery(Utility.GetConnectionString(), sql, ps);
         }
     }

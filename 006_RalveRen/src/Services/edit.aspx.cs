@@ -169,35 +169,41 @@ namespace RalveRen.Services
 
             s.Name = txtName.Text;
             s.IsVoIP = chkIsVoIP.Checked;
-            s.SignupFee = Convert.ToDecimal (txtSignUpFee.Text);
-            s.MonthlyFee = Convert.ToDecimal (txtMonthlyFee.Text);
-            s.Duration = Convert.ToInt32 (txtDuration.Text);
+            s.SignupFee = Convert.ToDecimal (Number (txtSignUpFee));
+            s.MonthlyFee = Convert.ToDecimal (Number (txtMonthlyFee));
+            s.Duration = Convert.ToInt32 (Number (txtDuration));
             s.DurationType = drpDurationType.SelectedValue;
             s.Activate_On_First_Login = chkActivateOnFirstLogin.Checked;
-            s.BillingDay = Convert.ToInt16 (txtBillingDay.Text);
-            s.MaxConn = Convert.ToInt32 (txtMaxConnections.Text);
-            s.MaxLogin = Convert.ToInt32 (txtMaxLogin.Text);
+            s.BillingDay = Convert.ToInt16 (Number (txtBillingDay));
+            s.MaxConn = Convert.ToInt32 (Number (txtMaxConnections));
+            s.MaxLogin = Convert.ToInt32 (Number (txtMaxLogin));
             s.Disable = chkDisable.Checked;
             s.EAPType = Convert.ToInt16 (drpEAPType.SelectedValue);
             s.BillingModel = (Service.BillingModeTypes)Enum.Parse (typeof(Service.BillingModeTypes), radBillingMode.SelectedValue);
 
             s.StartTime = txtStartTime.Text;
             s.EndTime = txtEndTime.Text;
-            s.MinuteFee = Convert.ToDecimal (txtMinuteFee.Text);
-            s.MinTime = Convert.ToInt32 (txtMinTime.Text);
-            s.KByteFee = Convert.ToDecimal (txtKByteFee.Text);
-            s.MinuteFee2 = Convert.ToDecimal (txtMinuteFee2.Text);
-            s.MinTime2 = Convert.ToInt32 (txtMinTime2.Text);
+            s.MinuteFee = Convert.ToDecimal (Number (txtMinuteFee));
+            s.MinTime = Convert.ToInt32 (Number (txtMinTime));
+            s.KByteFee = Convert.ToDecimal (Number (txtKByteFee));
+            s.MinuteFee2 = Convert.ToDecimal (Number (txtMinuteFee2));
+            s.MinTime2 = Convert.ToInt32 (Number (txtMinTime2));
             s.EnableSurcharges = chkSurcharges.Checked;
-            s.FirstCallFee = Convert.ToDecimal (txtFirstCallFee.Text);
-            s.ConnectionFee = Convert.ToDecimal (txtConnectionFee.Text);
-            s.MaintenanceFee = Convert.ToDecimal (txtMaintenanceFee.Text);
-            s.MaintenanceDays = Convert.ToInt32 (txtMaintenanceDays.Text);
+            s.FirstCallFee = Convert.ToDecimal (Number (txtFirstCallFee));
+            s.ConnectionFee = Convert.ToDecimal (Number (txtConnectionFee));
+            s.MaintenanceFee = Convert.ToDecimal (Number (txtMaintenanceFee));
+            s.MaintenanceDays = Convert.ToInt32 (Number (txtMaintenanceDays));
 
             s.Save ();
 
             ViewState ["ServiceID"] = s.ID.ToString ();
             litMessage.Text = "<span style='font-weight:bold; color:green;'>Saved successfully.</span>";
+        }
+
+        // The validators pass an empty field, which is saved as 0.
+        static string Number (TextBox box)
+        {
+            return box.Text.Trim () == "" ? "0" : box.Text;
         }
 
         protected void btnDelete_Click (object sender, EventArgs e)
