@@ -32,10 +32,10 @@ namespace Melretro.RADIUS.Common
                             break;
                         }
                         else
-                            score = i;
+                            score = i + 1;
                     }
-                    // Strict comparison keeps the first key enumerated on a tie, and "*.*.*.*" and
-                    // "10.*.*.*" both score 0.
+                    // Strict comparison keeps the first key enumerated on a tie; "*.*.*.*" scores 0
+                    // and "10.*.*.*" scores 1.
                     if (matched && score > maxScore)
                     {
                         maxScore = score;

@@ -135,8 +135,8 @@ namespace Melretro.RADIUS.Common {
 					if (l != "") {
 						// Any non-empty line whose first character is not "A" is parsed as a
 						// definition; lines starting with "A" are skipped. Only "INTEGER" and
-						// "VENDOR-SPECIFIC" in field 1 create an attribute, so any other value
-						// leaves attrib null here.
+						// "VENDOR-SPECIFIC" in field 1 create an attribute; a line with any other
+						// value, such as a comment, is skipped too.
 						if (l.Substring (0, 1) != "A") { // нужно добавить атрибут в список
 							Attribute attrib = null;
 							int offset = 0;
@@ -158,6 +158,8 @@ namespace Melretro.RADIUS.Common {
 								attrib = new Attribute (TextParser.GetTextParam (l, 3), Enums.AttributeCodes.Vendor_Specific, types, Convert.ToByte (TextParser.GetTextParam (l, 4)), Convert.ToInt32 (TextParser.GetTextParam (l, 2)));
 								offset = 6;
 							}
+							if (attrib == null)
+								continue;
 							// Seven flag fields follow the definition, in this fixed packet-kind
 							// order: request, accept, reject, challenge, accounting request,
 							// accounting response, CoA. For an INTEGER line they start at field 5,

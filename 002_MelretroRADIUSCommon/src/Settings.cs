@@ -520,6 +520,7 @@ namespace Melretro.RADIUS.Common
         /// </summary>
         public void Load()
         {
+            FileStream fs = null;
             try
             {
                 // A missing file is not an error. The current values stay in place and
@@ -529,7 +530,7 @@ namespace Melretro.RADIUS.Common
                     XmlSerializer xmls = new XmlSerializer(typeof(Settings));
 
                     // create an xmlreader
-                    FileStream fs = new FileStream(SettingsFilePath(), FileMode.Open);
+                    fs = new FileStream(SettingsFilePath(), FileMode.Open);
                     System.Xml.XmlTextReader xmlr = new
                         System.Xml.XmlTextReader(fs);
                     // With no resolver, external entities or DTDs referenced by the file are not
@@ -577,6 +578,7 @@ namespace Melretro.RADIUS.Common
                 // happened partway through the copies.
                 Settings.Instance.LogMessage("Load settings." + Environment.NewLine + Utilities.GetAllErrorMessages(ex), EventLogEntryType.Error);
                 Settings.Instance.LoadException = ex;
+                if (fs != null) fs.Close();
             }
 
         }
@@ -621,6 +623,7 @@ namespace Melretro.RADIUS.Common
             {
                 Settings.Instance.LogMessage("Save settings." + Environment.NewLine + Utilities.GetAllErrorMessages(ex), EventLogEntryType.Error);
                 Settings.Instance.LoadException = ex;
+                if (writer != null) writer.Close();
             }
         }
 

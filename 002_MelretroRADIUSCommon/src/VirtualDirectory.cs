@@ -68,17 +68,19 @@ namespace Melretro.RADIUS.Common
 			if (this.VDir == null)
 			{
 				this.SetError("No directory can be found in the application.");
+				root.Dispose();
 				return false;
 			}
 			// The parent must commit before the child entry is saved, so the new directory exists
 			// when its properties are written.
 			root.CommitChanges();
+			root.Dispose();
 			this.VDir.CommitChanges();
 			return this.SaveVirtualDirectory();
 		}
 
 		/// <summary>
-		/// Requires VDir to be set. Only the redirect write is guarded; later failures throw to the
+		/// Requires VDir to be set. Only the path write is guarded; later failures throw to the
 		/// caller.
 		/// </summary>
 		public bool SaveVirtualDirectory()
@@ -86,7 +88,7 @@ namespace Melretro.RADIUS.Common
 			PropertyCollection properties = this.VDir.Properties;
 			try
 			{
-				properties["HttpRedirect"].Value = this.Path;
+				properties["Path"].Value = this.Path;
 			}
 			catch (Exception ex)
 			{
@@ -94,14 +96,14 @@ namespace Melretro.RADIUS.Common
 				return false;
 			}
 			this.VDir.Invoke("AppCreate", true);
-			// With no friendly name, Path is set to the virtual name instead.
+			// With no friendly name, the virtual name is the friendly name.
 			if (this.FriendlyName != "")
 			{
 				this.VDir.Properties["AppFriendlyName"].Value = this.FriendlyName;
 			}
 			else
 			{
-				this.VDir.Properties["Path"].Value = this.Virtual;
+				this.VDir.Properties["AppFriendlyName"].Value = this.Virtual;
 			}
 			if (this.DefaultDocuments != "")
 			{
@@ -122,7 +124,7 @@ namespace Melretro.RADIUS.Common
 			{
 				flags += 4;
 			}
-			properties["AccessFlags"].Value = flags;
+			properties["AuthFlags"].Value = flags;
 			this.VDir.CommitChanges();
 			return true;
 		}
@@ -165,9 +167,12 @@ namespace Melretro.RADIUS.Common
 						this.Virtual
 					});
 					root.CommitChanges();
+					entry.Dispose();
 					break;
 				}
+				entry.Dispose();
 			}
+			root.Dispose();
 			return true;
 		}
 	}

@@ -105,6 +105,22 @@ namespace Service.Tests
             Assert.Equal(9, Dictionary.GetAttrib(9, 26, "h323-call-origin").VendorCode);
             // Unknown codes get the generic definition.
             Assert.Equal("#", Dictionary.GetAttrib(199).Name);
+
+            // A comment line is skipped and the lines after it still load.
+            var file = AppDomain.CurrentDomain.BaseDirectory + "dictionary.acc";
+            var original = File.ReadAllText(file);
+            try
+            {
+                File.WriteAllText(file, "# RADIUS attributes\n" + original);
+                Dictionary.Load();
+                Assert.Equal(Enums.AttributeCodes.User_Name, Dictionary.GetAttrib("User-Name").Code);
+                Assert.Equal("MS-CHAP2-Response", Dictionary.GetAttrib(311, 25).Name);
+            }
+            finally
+            {
+                File.WriteAllText(file, original);
+                Dictionary.Load();
+            }
         }
 
         [Fact]
@@ -120,6 +136,12 @@ namespace Service.Tests
                 Assert.Equal("testing123", client.Secret);
                 Assert.Equal(3799, client.IncomingPort);
                 Assert.Null(settings.Clients.GetClient("10.1.1.1"));
+                // The wildcard entry with more fixed parts wins over a catch-all stored before it.
+                var wildcards = new ClientCollection();
+                wildcards.Add("*.*.*.*", new ClientInfo("*.*.*.*", "any", 0));
+                wildcards.Add("10.*.*.*", new ClientInfo("10.*.*.*", "ten", 0));
+                Assert.Equal("ten", wildcards.GetClient("10.1.1.1").Secret);
+                Assert.Equal("any", wildcards.GetClient("192.168.1.1").Secret);
             }
             finally
             {
