@@ -662,6 +662,8 @@ namespace BusLayer
 				// MailMessage is reused and only its recipient is swapped for each address.
 				AddressTo = DAL.GetEmailsToNotify(1);
 				MailMessage m = this.LoadMessage("Notify_Balance.xml");
+				// Without its template no notice is sent, and the addresses stay unmarked.
+				if (m == null) AddressTo.Clear();
 				foreach (string s in AddressTo)
 				{
 					m.To.Clear();
@@ -680,6 +682,7 @@ namespace BusLayer
 			{
 				AddressTo = DAL.GetEmailsToNotify(2);
 				MailMessage m = this.LoadMessage("Notify_ServiceEnd.xml");
+				if (m == null) AddressTo.Clear();
 				foreach (string s in AddressTo)
 				{
 					m.To.Clear();
@@ -715,9 +718,13 @@ namespace BusLayer
 					//calculate charges
 					if ((Info1.MinuteFee1 + Info1.MinuteFee2 + Info1.KByteFee) > 0)
 					{
-						// Unlike AccountingStop, the fees here are not divided by a seconds factor
-						// and no surcharges are added.
-						decimal Amount = Info1.MinuteFee1 * Info1.Seconds1 + Info1.MinuteFee2 * 
+						decimal Factor = 1;
+						//by minute or seconds
+						if (Settings.Instance.Radius.BySeconds) Factor = 60;
+
+						// As in AccountingStop the per-minute fees are scaled by Factor; no surcharges
+						// are added, since there is no packet to match them against.
+						decimal Amount = Info1.MinuteFee1/Factor * Info1.Seconds1 + Info1.MinuteFee2/Factor * 
 							Info1.Seconds2 + Info1.KByteFee * Info1.Bandwidth;
 
 						//post-paid, thus this is an update balance
@@ -742,9 +749,8 @@ namespace BusLayer
 					{
 						Utilities.WriteTraceLogError(new LogEvent(ci.NasIP, 
 							"Cannot find a Secret for this Client: <ClientIP>"));
-						// A client with no secret ends the whole pass, so later users are not
-						// checked and RunMaintenance does not run on this call.
-						return;
+						// A client with no secret skips this user only.
+						continue;
 					}
 
 					//fix for std. CoA - Cisco
@@ -821,14 +827,14 @@ namespace BusLayer
 			XmlDocument xDoc = new XmlDocument();
 			try 
 			{
-				// If the XML fails to load, the error is logged and an empty document is read.
-				// DocumentElement is then null, so the loop below throws.
+				// If the XML fails to load, the error is logged and there is no message.
 				xDoc.Load(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, FileName));
 			}
 			catch (XmlException XmlErr)
 			{
 				Settings.Instance.LogMessage("\r\nError in LoadMessage: (" + 
 					FileName + ")" + Utilities.GetAllErrorMessages(XmlErr), EventLogEntryType.Error);
+				return null;
 			}
 			
 			MailMessage Mmessage = new MailMessage();
@@ -1013,6 +1019,7 @@ namespace BusLayer
 			{
 				Utilities.WriteTraceLogError(new LogEvent(Client.IP, 
 					"Error sending the Disconnect-Message: " + e.Message));
+				s.Close();
 
 				// If sending fails, the connected entry is left in place and the next check tries
 				// again.
@@ -1093,6 +1100,7 @@ namespace BusLayer
 			{
 				Utilities.WriteTraceLogError(new LogEvent(Client.IP,
 					"Error sending the CoA-Request: " + e.Message));
+				s.Close();
 
 				return;
 			}

@@ -84,8 +84,8 @@ namespace BusLayer
                                 Info.Disable = Convert.ToBoolean(Reader["Disable"]);
                                 Info.MaxConn = Convert.ToInt32(Reader["MaxConn"]);
                                 // Convert.ToDateTime and the other Convert calls throw on DBNull.
-                                // A null in any of these columns lands in the catch, which leaves
-                                // the fields filled so far in place.
+                                // A null in any of these columns lands in the catch, which reports
+                                // no match.
                                 Info.EndDate = Convert.ToDateTime(Reader["EndDate"]);
                                 Info.Connections = Convert.ToInt32(Reader["Connections"]);
                                 Info.Balance = Convert.ToDecimal(Reader["Balance"]);
@@ -120,9 +120,8 @@ namespace BusLayer
                             }
                             else
                             {
-                                // An empty LoginID tells the caller that no row matched. On an
-                                // exception the passed LoginID is kept and the other fields keep
-                                // their defaults, so the two cases look different to a caller.
+                                // An empty LoginID tells the caller that no row matched, as it
+                                // does after an exception.
                                 Info.LoginID = "";
                             }
                         }
@@ -134,6 +133,8 @@ namespace BusLayer
             catch (Exception ex)
             {
                 RADIUS.Common.Settings.Instance.LogMessage("Error in GetLoginInfo: " + RADIUS.Common.Utilities.GetAllErrorMessages(ex), EventLogEntryType.Error);
+                Info = new LoginInfo();
+                Info.LoginID = "";
             }
 
             return Info;

@@ -233,6 +233,20 @@ namespace Service.Tests
             string login;
             int id = Customer(out login, "BillingModel = 1", "Balance = 1");
             Settings.Instance.Notifications.Credit_Lessthan = 5;
+            // A template that is not XML sends nothing, and the next run still mails.
+            var template = AppDomain.CurrentDomain.BaseDirectory + "Notify_Balance.xml";
+            var text = File.ReadAllText(template);
+            File.WriteAllText(template, "<Message><Subject>");
+            try
+            {
+                Command(new RadiusServer(), 135);
+                Thread.Sleep(1000);
+                Assert.False(Convert.ToBoolean(Sql("SELECT Email_Sent FROM Customers WHERE ID = @p0", id)));
+            }
+            finally
+            {
+                File.WriteAllText(template, text);
+            }
             Command(new RadiusServer(), 135);
             Assert.True(Eventually(() => Convert.ToBoolean(Sql("SELECT Email_Sent FROM Customers WHERE ID = @p0", id)), true));
             var mail = Environment.GetEnvironmentVariable("MELRETRO_MAILDIR");
@@ -242,16 +256,22 @@ namespace Service.Tests
         [Fact]
         public void MaintenanceClosesStaleSessionsAndDisconnectsExpiredUsers()
         {
-            string stale, expired;
+            string stale, expired, elsewhere;
             Sql("DELETE FROM Connected");
+            // A session of a NAS with no secret here comes first and does not end the pass.
+            Customer(out elsewhere);
+            Acct(1, elsewhere);
+            Sql("UPDATE Connected SET NasIP = '10.9.9.9' WHERE LoginID = @p0", elsewhere);
             int id = Customer(out stale, "MinuteFee = 1, MinuteFee2 = 1");
             Acct(1, stale);
-            Sql("UPDATE Connected SET LastUpdated = DATEADD(d, -1, GETDATE()), StartTime = DATEADD(d, -1, GETDATE()), Minutes = 3 WHERE LoginID = @p0", stale);
+            Sql("UPDATE Connected SET LastUpdated = DATEADD(d, -1, GETDATE()), StartTime = DATEADD(d, -1, GETDATE()), Minutes = 180 WHERE LoginID = @p0", stale);
             Customer(out expired);
             Acct(1, expired);
             Sql("UPDATE Customers SET EndDate = DATEADD(d, -1, GETDATE()) WHERE ID = (SELECT CustomerID FROM Logins WHERE LoginID = @p0)", expired);
             Settings.Instance.Radius.Acct_Interim_Interval = 60;
             Settings.Instance.Radius.Enable_Disconnect_Message = true;
+            // Billed by seconds: 180 seconds at 1 a minute.
+            Settings.Instance.Radius.BySeconds = true;
             using (var nas = new UdpClient(new IPEndPoint(IPAddress.Loopback, 3799)))
             {
                 nas.Client.ReceiveTimeout = 20000;
@@ -262,7 +282,7 @@ namespace Service.Tests
                 Assert.Equal(40, request[0]);
             }
             Assert.Equal(0, Eventually(() => Convert.ToInt32(Sql("SELECT COUNT(*) FROM Connected WHERE LoginID IN (@p0, @p1)", stale, expired)), 0));
-            Assert.True(Convert.ToDecimal(Sql("SELECT Balance FROM Customers WHERE ID = @p0", id)) < 10m);
+            Assert.Equal(7m, Convert.ToDecimal(Sql("SELECT Balance FROM Customers WHERE ID = @p0", id)));
         }
 
         [Fact]
