@@ -77,6 +77,8 @@ Public Class Dictionary
                          fetch(sLine, 5).ToLower, CInt(fetch(sLine, 4)), CInt(fetch(sLine, 2)))
                         rule = 6
                     End If
+                    ' A line of any other type defines nothing.
+                    If attr Is Nothing Then Continue While
                     ' Six usage values, in packet-type order. Val gives 0 for a missing or
                     ' non-numeric field.
                     attr.UsedIn.Add(PacketType.Access_Request, Val(fetch(sLine, rule)))

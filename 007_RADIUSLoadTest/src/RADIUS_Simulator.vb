@@ -24,6 +24,7 @@ Public Class RADIUS_Simulator
     Private Sock As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp) 'udp сокет
     Private RBuf(1024) As Byte 'буфер приема
     Private ByteCount As Integer 'число принятых байтов
+    Private ReceiveError As Exception 'the receive's socket error, for SendData to throw
     Private Password_Array() As Byte
     Private ServerSecret_Array() As Byte 'secret key хранится и передается как байтовый массив
     Private RequestAuthenticator(15) As Byte
@@ -400,6 +401,7 @@ Public Class RADIUS_Simulator
             ' Reset before the receive starts, so a signal left over from an earlier reply cannot
             ' end this wait.
             RecvDone.Reset()
+            ReceiveError = Nothing
 
             Dim so As New ReceiveState
             so._socket = Sock
@@ -408,6 +410,7 @@ Public Class RADIUS_Simulator
             ' Waits up to 10 seconds. A timeout is wrapped by the general catch below and reaches
             ' the caller.
             If Not RecvDone.WaitOne(10000, False) Then Throw New Exception(StringLookup.LookupTable.vQ4LxrVOLL(&H28F0))
+            If ReceiveError IsNot Nothing Then Throw ReceiveError
 
         Catch ex As Threading.ThreadInterruptedException
             Throw ex
@@ -474,7 +477,9 @@ Public Class RADIUS_Simulator
             RecvDone.Set()
 
         Catch ex As SocketException
-            Throw New Exception(StringLookup.LookupTable.vQ4LxrVOLL(&H295A), ex)
+            ' Thrown here it would end the process; SendData throws it to its caller.
+            ReceiveError = New Exception(StringLookup.LookupTable.vQ4LxrVOLL(&H295A), ex)
+            RecvDone.Set()
         End Try
     End Sub
 

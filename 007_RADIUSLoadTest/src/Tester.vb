@@ -48,10 +48,10 @@ Public Class Tester
                 End If
                 If SendStop = True Then
                     Simulator.SendAccStop(Iteration)
-                    ' Iteration advances only after a stop, so each start and stop pair shares one
-                    ' number.
-                    Iteration = Iteration + 1
                 End If
+                ' Iteration advances once a pass, so each start and stop pair shares one number
+                ' and starts sent without stops get numbers of their own.
+                Iteration = Iteration + 1
             Catch ex As System.Threading.ThreadInterruptedException
                 Exit While
             Catch ex As Exception

@@ -203,6 +203,20 @@ Public Class LoadTesterTests
     End Sub
 
     <Fact>
+    Public Sub DictionaryLoad_SkipsLinesOfOtherTypes()
+        Dim File As String = AppDomain.CurrentDomain.BaseDirectory & "2865_RADIUS_Dictionary.txt"
+        Dim Original As String = IO.File.ReadAllText(File)
+        Try
+            IO.File.WriteAllText(File, "VENDOR" & vbTab & "Cisco" & vbTab & "9" & vbLf & Original)
+            Dictionary.Load()
+            Assert.Equal(1, Dictionary.GetAttrib("User-Name").Code)
+        Finally
+            IO.File.WriteAllText(File, Original)
+            Dictionary.Radius.Clear()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PasswordHiding_ChainsBlocksAndPadsWithZeros()
         Dim Sim As New RADIUS_Simulator()
         Dim Auth() As Byte = Enumerable.Range(1, 16).Select(Function(i) CByte(i)).ToArray()
