@@ -60,9 +60,10 @@ namespace CallaVel
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
     private void buttonModifyUsernameRules_Click(object sender, EventArgs e)
         {
-            UserNameRulesForm form = new UserNameRulesForm();
-
-            form.ShowDialog();
+            using (UserNameRulesForm form = new UserNameRulesForm())
+            {
+                form.ShowDialog();
+            }
         }
     }
 
