@@ -85,10 +85,11 @@ namespace RalveRen.Services
                 if (prices.Count > 0)
                 {
                     //delete all
-                    sql = "Delete From VoIPPrices where ServiceID = @ServiceID";
-                    SqlParameter [] dps = new SqlParameter[1];
+                    sql = "Delete From VoIPPrices where ServiceID = @ServiceID AND ServiceID IN (SELECT ID FROM Services WHERE CompanyID = @CompanyID)";
+                    SqlParameter [] dps = new SqlParameter[2];
                     dps [0] = new SqlParameter ("@ServiceID", SqlDbType.Int);
                     dps [0].Value = Request ["ServiceID"];
+                    dps [1] = new SqlParameter ("@CompanyID", ((Operator)Session ["Operator"]).CompanyID);
                     SQLHelper.ExecuteNonQuery(transaction, sql, dps);
                 }
                 else{
