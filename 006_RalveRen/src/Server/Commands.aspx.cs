@@ -34,19 +34,8 @@ namespace RalveRen.Server
 
         protected void Page_Load (object sender, EventArgs e)
         {
-            if (!IsPostBack) {
-                ConnectToServer ();
-            }
-            else {
-                // Each request has its own controller, for the server the page showed.
-                try {
-                    Service = new ServiceController ("Melretro RADIUS Server", txtServerName.Text);
-                }
-                catch (Exception ex) {
-                    lblError.Text = "Error: " + ex.Message;
-                    lblError.Visible = true;
-                }
-            }
+            // Each request has its own controller, for the server the page shows.
+            ConnectToServer ();
         }
 
         protected override void OnUnload (EventArgs e)
