@@ -183,7 +183,7 @@ namespace Melretro.RADIUS.Common
 			AttributeCollection res = new AttributeCollection();
 			// Each attribute is cloned on its own, so changing an attribute in the copy leaves the
 			// source collection's attribute as it was.
-			foreach (Attribute a in this) res.Add((Attribute)a.Clone());
+			foreach (Attribute a in this) res.Add(a.Clone());
 
 			return res;
 		}

@@ -119,14 +119,14 @@ namespace Melretro.RADIUS.Common
         /// </summary>
         public static byte[] Int2Byte(int Value)
         {
-            var ReturnBytes = (byte[])BitConverter.GetBytes(Value);
+            var ReturnBytes = BitConverter.GetBytes(Value);
             Array.Reverse(ReturnBytes);
             return ReturnBytes;
         }
 
         public static byte[] uInt2Byte(uint Value)
         {
-            var ReturnBytes = (byte[])BitConverter.GetBytes(Value);
+            var ReturnBytes = BitConverter.GetBytes(Value);
             Array.Reverse(ReturnBytes);
             return ReturnBytes;
         }
@@ -137,7 +137,7 @@ namespace Melretro.RADIUS.Common
         /// </summary>
         public static byte[] uInt2Byte(string Value)
         {
-            var ReturnBytes = (byte[])BitConverter.GetBytes(uint.Parse(Value));
+            var ReturnBytes = BitConverter.GetBytes(uint.Parse(Value));
             Array.Reverse(ReturnBytes);
             return ReturnBytes;
         }
@@ -200,15 +200,11 @@ namespace Melretro.RADIUS.Common
 
         public static string HexStringMD5(string Value)
         {
-            string Return;
             MD5CryptoServiceProvider MD5;
             MD5 = new MD5CryptoServiceProvider();
             // ASCII encoding turns every non-ASCII character into '?' before hashing, so different
             // inputs can give the same digest.
-            var tmpByteArray = (byte[])MD5.ComputeHash((byte[])Encoding.ASCII.GetBytes(Value));
-            Return = (string)FormatHexString(tmpByteArray);
-
-            return Return;
+            return FormatHexString(MD5.ComputeHash(Encoding.ASCII.GetBytes(Value)));
         }
 
         /// <summary>
@@ -216,17 +212,17 @@ namespace Melretro.RADIUS.Common
         /// </summary>
         public static string FormatHexString(byte[] Value)
         {
-            return (string)(BitConverter.ToString(Value).Replace("-", "").ToLower());
+            return BitConverter.ToString(Value).Replace("-", "").ToLower();
         }
 
         public static byte[] StringToByte(string Value)
         {
-            return (byte[])Encoding.UTF8.GetBytes(Value);
+            return Encoding.UTF8.GetBytes(Value);
         }
 
         public static string ByteToString(byte[] Value)
         {
-            return (string)Encoding.UTF8.GetString(Value);
+            return Encoding.UTF8.GetString(Value);
         }
 
         /// <summary>
@@ -259,7 +255,7 @@ namespace Melretro.RADIUS.Common
                 return null;
             }
 
-            return (string)string.Concat(IP);
+            return string.Concat(IP);
         }
     }
 }

@@ -32,7 +32,7 @@ namespace Melretro.RADIUS.Common {
 			if (Dictionary.dictionary [Name] != null) {
 				// A clone is handed out so callers can change it without touching the shared
 				// definition.
-				attrib = (Attribute)Dictionary.dictionary [Name].Clone();
+				attrib = Dictionary.dictionary [Name].Clone();
 			}
 
 			if (attrib == null) {
@@ -53,7 +53,7 @@ namespace Melretro.RADIUS.Common {
 				attrib = null;
 			} else
 			{
-				attrib = (Attribute)Dictionary.dictionary [Code].Clone();
+				attrib = Dictionary.dictionary [Code].Clone();
 			}
 
 			if (attrib == null) {
@@ -76,7 +76,7 @@ namespace Melretro.RADIUS.Common {
 		public static Attribute GetAttrib (int Vendor, int VSACode) {
 			Attribute attrib = null;
 			if (Dictionary.dictionary[Vendor, VSACode] != null) {
-				attrib = (Attribute)Dictionary.dictionary [Vendor, VSACode].Clone();
+				attrib = Dictionary.dictionary [Vendor, VSACode].Clone();
 			}
 			
 			if (attrib == null) {
@@ -103,7 +103,7 @@ namespace Melretro.RADIUS.Common {
 			// definition carries "#" rather than the given name.
 			if (Dictionary.dictionary[Vendor, VSACode, Name] != null)
 			{
-				attrib = (Attribute)Dictionary.dictionary[Vendor, VSACode, Name].Clone();
+				attrib = Dictionary.dictionary[Vendor, VSACode, Name].Clone();
 			}
 			
 			if (attrib == null)

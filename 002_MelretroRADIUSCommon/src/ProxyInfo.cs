@@ -75,10 +75,10 @@ namespace Melretro.RADIUS.Common
                 {
                     // Tabs become spaces so they also separate fields, and trimming lets indented
                     // comment lines still count as comments.
-                    line = ((string)line.Replace("\t", " ")).Trim();
+                    line = line.Replace("\t", " ").Trim();
                     // Lines whose first character is "#" are skipped; blank lines fail the inner
                     // test and are skipped too.
-                    if (line.Length == 0 || ((string)line.Substring(0, 1)) != "#")
+                    if (line.Length == 0 || line.Substring(0, 1) != "#")
                         if (line != "")
                         {
                             ProxyRule r = new ProxyRule();

@@ -154,7 +154,7 @@ namespace Melretro.RADIUS.Common
                     p.Values.Add(b);
             }
             else
-                Attributes.Add((Attribute)Attrib.Clone());
+                Attributes.Add(Attrib.Clone());
         }
 
         #region Vendor Set Attribute
@@ -167,10 +167,10 @@ namespace Melretro.RADIUS.Common
         /// <param name="OverWrite">Should attributes of the same type be over written</param>
         public void SetAttrib(int VendorID, int VSACode, byte[] Value, bool OverWrite)
         {
-            // The dictionary entry is cast and its Values list is changed directly. If GetAttrib
+            // The dictionary entry's Values list is changed directly. If GetAttrib
             // does not hand out a fresh object each time, the value lands in shared state, and an
             // unknown code gives null here.
-            Attribute a = (Attribute)Dictionary.GetAttrib(VendorID, VSACode);
+            Attribute a = Dictionary.GetAttrib(VendorID, VSACode);
             a.Values.Add(Value);
 
             SetAttrib(a, OverWrite);
@@ -184,7 +184,7 @@ namespace Melretro.RADIUS.Common
         /// <param name="OverWrite">Should attributes of the same type be over written</param>
         public void SetAttrib(int VendorID, int VSACode, string Value, bool OverWrite)
         {
-            Attribute a = (Attribute)Dictionary.GetAttrib(VendorID, VSACode);
+            Attribute a = Dictionary.GetAttrib(VendorID, VSACode);
             a.Values.Add(ByteUtils.StringToByte(Value));
 
             SetAttrib(a, OverWrite);
@@ -200,7 +200,7 @@ namespace Melretro.RADIUS.Common
         /// <param name="OverWrite">Should attributes of the same type be over written</param>
         public void SetAttrib(Enums.AttributeCodes AttribCode, byte[] Value, bool OverWrite)
         {
-            Attribute a = (Attribute)Dictionary.GetAttrib((int)AttribCode);
+            Attribute a = Dictionary.GetAttrib((int)AttribCode);
             a.Values.Add(Value);
 
             SetAttrib(a, OverWrite);
@@ -236,7 +236,7 @@ namespace Melretro.RADIUS.Common
         /// <param name="OverWrite">Should attributes of the same type be over written</param>
         public void SetAttrib(string Name, byte[] Value, bool OverWrite)
         {
-            Attribute a = (Attribute)Dictionary.GetAttrib(Name);
+            Attribute a = Dictionary.GetAttrib(Name);
             a.Values.Add(Value);
 
             SetAttrib(a, OverWrite);
@@ -386,7 +386,7 @@ namespace Melretro.RADIUS.Common
 
             //If obtained attribute is not null
             if (a != null)
-                Value = (byte[])a.Value(Index);
+                Value = a.Value(Index);
 
             return Value;
         }
@@ -417,7 +417,7 @@ namespace Melretro.RADIUS.Common
 
             //If obtained attribute is not null
             if (a != null)
-                Value = (byte[])a.Value(Index);
+                Value = a.Value(Index);
 
             return Value;
         }
@@ -481,7 +481,7 @@ namespace Melretro.RADIUS.Common
             // the dictionary is logged as an error and skipped.
             foreach (Settings.UserNameException un in S.Radius.UserNameExceptions)
             {
-                a = (Attribute)Dictionary.GetAttrib(un.EvalAttribute);
+                a = Dictionary.GetAttrib(un.EvalAttribute);
                 if (a == null)
                 {
                     msgErr = string.Format(Localization.Strings.GetString(1296), un.EvalAttribute);
@@ -682,7 +682,7 @@ namespace Melretro.RADIUS.Common
             foreach (Attribute a in Attributes)
             {
                 //Outgoing packets only log the attributes used in this packet type
-                attrib = (Attribute)Dictionary.GetAttrib((int)a.Code);
+                attrib = Dictionary.GetAttrib((int)a.Code);
                 // Incoming packets log every attribute. Outgoing ones skip what SendPacket would
                 // not encode, so the trace matches the bytes sent. GetAttrib is assumed to return
                 // a dictionary entry for every code that is present.
@@ -725,7 +725,7 @@ namespace Melretro.RADIUS.Common
             #region Build packet
             //Packet code and identifier
             Header = new byte[2];
-            Header[0] = (byte)((int)Code);
+            Header[0] = (byte)Code;
             Header[1] = ID;
 
             tType = (Enums.PacketType)Enum.Parse(typeof(Enums.PacketType), Code.ToString());
@@ -749,7 +749,7 @@ namespace Melretro.RADIUS.Common
                     foreach (byte[] Bt in At.Values)
                     {
                         VSAAttribByte = new byte[2];
-                        VSAAttribByte[0] = (byte)((int)At.Code);
+                        VSAAttribByte[0] = (byte)At.Code;
                         // Each attribute's length byte counts its own 2 byte header plus the
                         // value. A value longer than 253 bytes does not fit in one byte and would
                         // wrap.
@@ -847,10 +847,10 @@ namespace Melretro.RADIUS.Common
             ret.H323VendorID = H323VendorID;
             ret.IsVoIP = IsVoIP;
             ret.CheckPassword = CheckPassword;
-            ret.Client = (ClientInfo)Client.Clone();
+            ret.Client = Client.Clone();
 
             //Clone the attributes
-            ret.Attributes = (AttributeCollection)Attributes.Clone();
+            ret.Attributes = Attributes.Clone();
 
             //Return newly cloned packet
             return ret;
