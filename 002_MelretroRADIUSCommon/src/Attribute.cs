@@ -168,18 +168,18 @@ namespace Melretro.RADIUS.Common
         /// </summary>
         public void SetValue(string Value)
         {
-            byte[] a = null;
+            byte[] bytes = null;
             switch (Type)
             {
                 case Enums.AttributeTypes.@string:
                 {
-                    a = ByteUtils.StringToByte(Value);
+                    bytes = ByteUtils.StringToByte(Value);
                     break;
                 }
 
                 case Enums.AttributeTypes.integer:
                 {
-                    a = ByteUtils.uInt2Byte(Value);
+                    bytes = ByteUtils.uInt2Byte(Value);
                     break;
                 }
 
@@ -187,43 +187,43 @@ namespace Melretro.RADIUS.Common
                 {
                     // IPAddress.Parse throws FormatException on text that is not an address. An
                     // IPv6 address gives 16 bytes rather than 4.
-                    a = System.Net.IPAddress.Parse(Value).GetAddressBytes();
+                    bytes = System.Net.IPAddress.Parse(Value).GetAddressBytes();
                     break;
                 }
 
                 case Enums.AttributeTypes.octets:
                 {
                     // Octets are given as hex text and stored as raw bytes.
-                    a = ByteUtils.HexToByte(Value);
+                    bytes = ByteUtils.HexToByte(Value);
                     break;
                 }
             }
 
-            Values.Add(a);
-            a = ByteUtils.RedimPreserve(a, 4);
+            Values.Add(bytes);
+            bytes = ByteUtils.RedimPreserve(bytes, 4);
         }
 
         public string ToString(int Index)
         {
-            string a = string.Empty;
+            string text = string.Empty;
             switch (Type)
             {
                 case Enums.AttributeTypes.@string:
                 {
-                    a = ByteUtils.ByteToString(Value(Index));
+                    text = ByteUtils.ByteToString(Value(Index));
                     break;
                 }
 
                 case Enums.AttributeTypes.integer:
                 {
-                    uint o = ByteUtils.Byte2uInt(Value(Index));
-                    a = o.ToString();
+                    uint number = ByteUtils.Byte2uInt(Value(Index));
+                    text = number.ToString();
                     break;
                 }
 
                 case Enums.AttributeTypes.ipaddr:
                 {
-                    a = ByteUtils.BytesToIPv4String(Value(Index));
+                    text = ByteUtils.BytesToIPv4String(Value(Index));
                     break;
                 }
 
@@ -235,18 +235,18 @@ namespace Melretro.RADIUS.Common
                     {
                         // BitConverter gives hyphen-separated hex pairs, for example bytes 0x0A
                         // 0x1B become "0A-1B".
-                        a = BitConverter.ToString(Value(Index));
+                        text = BitConverter.ToString(Value(Index));
                     }
                     else
                     {
-                        a = string.Empty;
+                        text = string.Empty;
                     }
 
                     break;
                 }
             }
 
-            return a;
+            return text;
         }
 
         /// <summary>

@@ -22,12 +22,12 @@ namespace Melretro.RADIUS.Common
 
             Arrays = new byte[Length];
             Slen = 0;
-            foreach (byte[] ByteArray1 in Args)
+            foreach (byte[] ByteArray in Args)
             {
-                if (ByteArray1 is object)
+                if (ByteArray is object)
                 {
-                    Array.Copy(ByteArray1, 0, Arrays, Slen, ByteArray1.Length);
-                    Slen += ByteArray1.Length;
+                    Array.Copy(ByteArray, 0, Arrays, Slen, ByteArray.Length);
+                    Slen += ByteArray.Length;
                 }
             }
 

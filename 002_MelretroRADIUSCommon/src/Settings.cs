@@ -82,27 +82,27 @@ namespace Melretro.RADIUS.Common
             // overrides the default name, but debug mode always uses the default name.
             get
             {
-                string strConn;
+                string sourceName;
 
                 System.Configuration.Configuration config = ConfigurationManager.OpenExeConfiguration(Assembly.GetAssembly(typeof(Settings)).Location);
 
                 if (instance.DebugMode)
-                    strConn = "Melretro RADIUS Server"; // Put the source name of the system if it is on debug mode
+                    sourceName = "Melretro RADIUS Server"; // Put the source name of the system if it is on debug mode
                 // so not to create problem when trying to create a source that already exist
 
                 else if (config.HasFile)
                 {
                     if (config.AppSettings.Settings["EventSource"] != null)
-                        strConn = config.AppSettings.Settings["EventSource"].Value;
+                        sourceName = config.AppSettings.Settings["EventSource"].Value;
 
                     else
-                        strConn = "Melretro RADIUS Server";
+                        sourceName = "Melretro RADIUS Server";
                 }
                 else
                 {
-                    strConn = "Melretro RADIUS Server";
+                    sourceName = "Melretro RADIUS Server";
                 }
-                return strConn;
+                return sourceName;
             }
         }
 
