@@ -19,7 +19,7 @@ namespace Melretro.RADIUS.Common
         private byte _ID;
         private byte[] _Authenticator;
         private ClientInfo _Client;
-        private int _WiMAXVendorID;
+        private int _H323VendorID;
         private AttributeCollection _Attributes;
         private bool _IsVoIP;
         #endregion
@@ -58,13 +58,12 @@ namespace Melretro.RADIUS.Common
             set { _Client = value; }
         }
         /// <summary>
-        /// WiMAX Vendor ID
+        /// H.323 Vendor ID
         /// </summary>
         public int H323VendorID
         {
-            // This property is backed by the WiMAX vendor field.
-            get { return _WiMAXVendorID; }
-            set { _WiMAXVendorID = value; }
+            get { return _H323VendorID; }
+            set { _H323VendorID = value; }
         }
         /// <summary>
         /// Attributes held in the collection
@@ -514,7 +513,6 @@ namespace Melretro.RADIUS.Common
         {
             bool msgMatch = true;
             string msgValue = null;
-            Enums.EvaluationType msgEval;
 
             //Without an attribute name every packet matches
             if (AttribName == string.Empty)
@@ -532,8 +530,7 @@ namespace Melretro.RADIUS.Common
             if (msgValue == null)
                 return false;
 
-            msgEval = EvalType;
-            switch (msgEval)
+            switch (EvalType)
             {
                 case Enums.EvaluationType.EqualTo:
                     msgMatch = msgValue == Value;
@@ -777,7 +774,7 @@ namespace Melretro.RADIUS.Common
                 // The HMAC below must be computed over this zeroed form before the real value is
                 // written in.
                 MessageAuthenticatorAttribute = new byte[18];
-                MessageAuthenticatorAttribute[0] = 80;
+                MessageAuthenticatorAttribute[0] = (byte)Enums.AttributeCodes.Message_Authenticator;
                 MessageAuthenticatorAttribute[1] = 18;
                 Attribs = ByteUtils.MergeArrays(new System.Array[] { Attribs, MessageAuthenticatorAttribute });
 
