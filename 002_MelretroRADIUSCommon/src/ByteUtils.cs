@@ -192,7 +192,7 @@ namespace Melretro.RADIUS.Common
             }
             else
             {
-                throw new ArgumentException("Byte2Hex: Invalid hex char", a.ToString() ?? "");
+                throw new ArgumentException("Byte2Hex: Invalid hex char", a.ToString());
             }
 
             return b;
