@@ -120,7 +120,7 @@ namespace BusLayer
 			// Period 1 is the [StartTime, EndTime] window of the service; any other time of day is
 			// period 2 and uses the second fee and minimum time.
 			byte CurrentPeriod = this.GetCurrentPeriod(StartTime, EndTime);
-			decimal Fee1 = (CurrentPeriod == (byte)1) ? li.MinuteFee : li.MinuteFee2;
+			decimal Fee1 = (CurrentPeriod == 1) ? li.MinuteFee : li.MinuteFee2;
 			// A negative fee for the current period means the service is not allowed at this time,
 			// so the request is rejected before any credit check.
 			if (Fee1 < 0)
@@ -147,7 +147,7 @@ namespace BusLayer
 				// by 60 gives the per-second rate.
 				if (Settings.Instance.Radius.BySeconds) Factor = 60;
 
-				int Seconds = (CurrentPeriod == (byte)1) ? li.MinTime : li.MinTime2;
+				int Seconds = (CurrentPeriod == 1) ? li.MinTime : li.MinTime2;
 					
 				// Example: Fee1 = 0.60 per minute, BySeconds set, MinTime = 120 gives 0.60 / 60 *
 				// 120 = 1.20, plus the KByte fee and per-call surcharges. This is the least credit
@@ -270,14 +270,14 @@ namespace BusLayer
 				string CallOrigin = Packet.GetAttribStringValue(h323_call_origin).ToLower();
 				if (CallType != ("h323-call-type=" + Settings.Instance.VoIP.Call_Type.ToLower()))
 				{
-					Trace.WriteLineIf(((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning, new LogEvent (Packet.Client.IP, 
+					Trace.WriteLineIf(Settings.Instance.Log.LogMode.TraceWarning, new LogEvent (Packet.Client.IP, 
 						"<ClientIP> --> VoIP: Stop Packet was ignored. " + Packet.GetAttribStringValue(h323_call_type)));
 					return;
 				}
 
 				if (CallOrigin != ("h323-call-origin=" + Settings.Instance.VoIP.Call_Origin.ToLower()))
 				{
-					Trace.WriteLineIf(((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning, new LogEvent(Packet.Client.IP, 
+					Trace.WriteLineIf(Settings.Instance.Log.LogMode.TraceWarning, new LogEvent(Packet.Client.IP, 
 						"<ClientIP> --> VoIP: Stop Packet was ignored. " + Packet.GetAttribStringValue(h323_call_origin)));
 					return;
 				}
@@ -332,14 +332,14 @@ namespace BusLayer
 				string CallOrigin = Packet.GetAttribStringValue(h323_call_origin).ToLower();
 				if (CallType != ("h323-call-type=" + Settings.Instance.VoIP.Call_Type.ToLower()))
 				{
-					Trace.WriteLineIf(((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning, new LogEvent (Packet.Client.IP, 
+					Trace.WriteLineIf(Settings.Instance.Log.LogMode.TraceWarning, new LogEvent (Packet.Client.IP, 
 						"<ClientIP> --> VoIP: Stop Packet was ignored. " + Packet.GetAttribStringValue(h323_call_type)));
 					return;
 				}
 
 				if (CallOrigin != ("h323-call-origin=" + Settings.Instance.VoIP.Call_Origin.ToLower()))
 				{
-					Trace.WriteLineIf(((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning, new LogEvent(Packet.Client.IP, 
+					Trace.WriteLineIf(Settings.Instance.Log.LogMode.TraceWarning, new LogEvent(Packet.Client.IP, 
 						"<ClientIP> --> VoIP: Stop Packet was ignored. " + Packet.GetAttribStringValue(h323_call_origin)));
 					return;
 				}
@@ -366,7 +366,7 @@ namespace BusLayer
 					}
 					if (! Found)
 					{
-						Trace.WriteLineIf(((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning, new LogEvent(Packet.Client.IP, 
+						Trace.WriteLineIf(Settings.Instance.Log.LogMode.TraceWarning, new LogEvent(Packet.Client.IP, 
 							"<ClientIP> --> VoIP: Stop Packet not logged. " + Disconnect_Cause));
 						return;
 					}
@@ -581,7 +581,7 @@ namespace BusLayer
 				Info.InOctets += Convert.ToUInt64(Packet.GetAttribIntegerValue(AttributeCodes.Acct_Input_Gigawords)) *
 					Convert.ToUInt64(Math.Pow(2, 32));
 
-			Info.OutOctets = Convert.ToUInt64(Packet.GetAttribIntegerValue(AttributeCodes.Acct_Output_Octets));
+			Info.OutOctets = Packet.GetAttribIntegerValue(AttributeCodes.Acct_Output_Octets);
 			if (Packet.GetAttribValue("Acct-Output-Gigawords") != null)
 				Info.OutOctets += Convert.ToUInt64(Packet.GetAttribIntegerValue(AttributeCodes.Acct_Output_Gigawords)) *
 					Convert.ToUInt64(Math.Pow(2, 32));
@@ -669,7 +669,7 @@ namespace BusLayer
 					m.To.Clear();
 					m.To.Add(s);
 					sc.Send(m);
-					Trace.WriteLineIf(((TraceSwitch)Settings.Instance.Log.LogMode).TraceVerbose, 
+					Trace.WriteLineIf(Settings.Instance.Log.LogMode.TraceVerbose, 
 						"Email Sent to :" + s);
 					// Addresses are quoted for MarkEmailsSent, which gets every address sent in
 					// this run.
@@ -688,7 +688,7 @@ namespace BusLayer
 					m.To.Clear();
 					m.To.Add(s);
 					sc.Send(m);
-					Trace.WriteLineIf(((TraceSwitch)Settings.Instance.Log.LogMode).TraceVerbose, 
+					Trace.WriteLineIf(Settings.Instance.Log.LogMode.TraceVerbose, 
 						"Email Sent to :" + s);
 					EmailsToSent.Add("'" + s + "'");
 				}
@@ -815,7 +815,7 @@ namespace BusLayer
 			//run maintenance
 			DAL.RunMaintenance();
 
-			Trace.WriteLineIf(((TraceSwitch)Settings.Instance.Log.LogMode).TraceVerbose, 
+			Trace.WriteLineIf(Settings.Instance.Log.LogMode.TraceVerbose, 
 				"\r\n" + DateTime.Now.ToString() + ": Scheduled Maintenance Process Completed.");
 			Trace.Flush();
 		}
@@ -941,7 +941,7 @@ namespace BusLayer
 				// next step is in the early-morning period.
 				CurrentTime = CurrentTime.Subtract(
 					TimeSpan.FromDays(
-					((double)CurrentTime.Days)));
+					CurrentTime.Days));
 			}
 			
 			//RECURRENCY
@@ -966,7 +966,7 @@ namespace BusLayer
 
 				if (R)
 				{
-					if (sur.Type == 0)
+					if (sur.Type == (int)SurchargeType.PerMinute)
 					{
 						Fee1 = Fee1 + sur.Value;
 						Fee2 = Fee2 + sur.Value;
@@ -1029,17 +1029,17 @@ namespace BusLayer
 			DAL.SetDisconnect(new AccountingInfo(User.LoginID, User.NasIP, User.NASPort, 
 				User.IP, User.AcctSessionId, User.StartTime));
 
-			Trace.WriteLineIf(((TraceSwitch)Settings.Instance.Log.LogMode).TraceError, new LogEvent(Client.IP, 
+			Trace.WriteLineIf(Settings.Instance.Log.LogMode.TraceError, new LogEvent(Client.IP, 
 				"<ClientIP>: Disconnect-Message was sent for user \"" + User.LoginID + "\""));
 		}
 		
 		private byte GetCurrentPeriod(TimeSpan StartTime, TimeSpan EndTime)
 		{
 			TimeSpan NowTime = DateTime.Now.TimeOfDay;
-			byte CurrentPeriod = (byte)2;
+			byte CurrentPeriod = 2;
 			
 			if ((TimeSpan.Compare(StartTime, NowTime) <= 0) && (TimeSpan.Compare(NowTime, EndTime) <= 0))
-				CurrentPeriod = (byte)1;
+				CurrentPeriod = 1;
 			
 			return CurrentPeriod;
 		}
@@ -1105,7 +1105,7 @@ namespace BusLayer
 				return;
 			}
 
-			Trace.WriteLineIf(((TraceSwitch)Settings.Instance.Log.LogMode).TraceError,new LogEvent(Client.IP,
+			Trace.WriteLineIf(Settings.Instance.Log.LogMode.TraceError,new LogEvent(Client.IP,
 				"<ClientIP>: CoA-Request was sent for user \"" + User.LoginID + "\""));
 		}
 		
