@@ -111,10 +111,8 @@ namespace BusLayer
 			}
 			
 			//Get Time and check periods, and surcharges
-			DateTime n = DateTime.Now;
-			TimeSpan NowTime = n.TimeOfDay;
-			DateTime dt = DateTime.Parse(li.StartTime);
-			TimeSpan StartTime = dt.TimeOfDay;
+			TimeSpan NowTime = DateTime.Now.TimeOfDay;
+			TimeSpan StartTime = DateTime.Parse(li.StartTime).TimeOfDay;
 			TimeSpan EndTime = DateTime.Parse(li.EndTime).TimeOfDay;
 
 			// Period 1 is the [StartTime, EndTime] window of the service; any other time of day is
@@ -519,10 +517,8 @@ namespace BusLayer
 							if (!Settings.Instance.Radius.EnableCustomAttributes) return;
 
 							//calculate after endtime
-							DateTime et = DateTime.Parse(li.EndTime);
-							TimeSpan EndTime = et.TimeOfDay;
-							DateTime n = DateTime.Now;
-							TimeSpan NowTime = n.TimeOfDay;
+							TimeSpan EndTime = DateTime.Parse(li.EndTime).TimeOfDay;
+							TimeSpan NowTime = DateTime.Now.TimeOfDay;
 							double DiffEnd = NowTime.Subtract(EndTime).TotalSeconds;
 							// CoA is sent only when the current time is no more than three interim
 							// intervals past the period end. This is a time-of-day difference, so
@@ -796,10 +792,8 @@ namespace BusLayer
 						if (!Settings.Instance.Radius.EnableCustomAttributes) continue;
 
 						//calculate after endtime
-						DateTime et = DateTime.Parse(ci.ServiceEnd);
-						TimeSpan EndTime = et.TimeOfDay;
-						DateTime n = DateTime.Now;
-						TimeSpan NowTime = n.TimeOfDay;
+						TimeSpan EndTime = DateTime.Parse(ci.ServiceEnd).TimeOfDay;
+						TimeSpan NowTime = DateTime.Now.TimeOfDay;
 						double DiffEnd = NowTime.Subtract(EndTime).TotalSeconds;
 						// Here the window is the maintenance timer interval rather than three
 						// interim intervals.

@@ -784,8 +784,7 @@ namespace BusLayer
 						{
 							while (Reader.Read()) 
 							{
-                                ConnectedInfo Info;
-                                Info = new ConnectedInfo();
+                                ConnectedInfo Info = new ConnectedInfo();
                                 Info.LoginID = RADIUS.Common.Utilities.ConvStr(Reader["LoginID"]);
                                 Info.IP = RADIUS.Common.Utilities.ConvStr(Reader["IP"]);
                                 Info.NasIP = RADIUS.Common.Utilities.ConvStr(Reader["NasIP"]);
