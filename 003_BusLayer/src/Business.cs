@@ -69,13 +69,13 @@ namespace BusLayer
 				if (!Packet.IsVoIP || Settings.Instance.VoIP.Check_Password)
 				{
 					Security sec = new Security();
-					int r =  sec.CheckPassword(Packet, li.LoginID, li.Password, (EAPTypes)
+					int Result =  sec.CheckPassword(Packet, li.LoginID, li.Password, (EAPTypes)
 						Enum.Parse(typeof(EAPTypes), li.EAPType.ToString()));
 					sec = null;
 
 					// 1 means the password was accepted. Any other code from CheckPassword is
 					// returned to the caller unchanged.
-					if (r != 1) return r;
+					if (Result != 1) return Result;
 				}
 			}
 
@@ -118,10 +118,10 @@ namespace BusLayer
 			// Period 1 is the [StartTime, EndTime] window of the service; any other time of day is
 			// period 2 and uses the second fee and minimum time.
 			byte CurrentPeriod = this.GetCurrentPeriod(StartTime, EndTime);
-			decimal Fee1 = (CurrentPeriod == 1) ? li.MinuteFee : li.MinuteFee2;
+			decimal CurrentFee = (CurrentPeriod == 1) ? li.MinuteFee : li.MinuteFee2;
 			// A negative fee for the current period means the service is not allowed at this time,
 			// so the request is rejected before any credit check.
-			if (Fee1 < 0)
+			if (CurrentFee < 0)
 			{
 				Packet.SetAttrib(AttributeCodes.Reply_Message, "Service not allowed in this Period.", true);
 				return 0;
@@ -147,10 +147,10 @@ namespace BusLayer
 
 				int Seconds = (CurrentPeriod == 1) ? li.MinTime : li.MinTime2;
 					
-				// Example: Fee1 = 0.60 per minute, BySeconds set, MinTime = 120 gives 0.60 / 60 *
+				// Example: CurrentFee = 0.60 per minute, BySeconds set, MinTime = 120 gives 0.60 / 60 *
 				// 120 = 1.20, plus the KByte fee and per-call surcharges. This is the least credit
 				// needed to let the session start.
-				Amount = Fee1 / Factor * Seconds + li.KByteFee + SurCharges;
+				Amount = CurrentFee / Factor * Seconds + li.KByteFee + SurCharges;
 
 
 				if (li.Balance < Amount)
@@ -423,9 +423,9 @@ namespace BusLayer
 			if ((Settings.Instance.Radius.PacketLog & Settings.PacketLogType.AccountingOther) == Settings.PacketLogType.AccountingOther)
 				this.LogPacket(Packet, "");
 
-			uint x1 = ByteUtils.Byte2uInt(Packet.GetAttribValue("Acct-Status-Type"));
+			uint StatusType = ByteUtils.Byte2uInt(Packet.GetAttribValue("Acct-Status-Type"));
 
-			switch (x1)
+			switch (StatusType)
 			{
 					//interim-update
 				case (byte)AcctStatusType.InterimUpdate:
@@ -703,16 +703,16 @@ namespace BusLayer
 				List<AccountingInfo> Disconnected = DAL.CheckForDisconnectedUsers(
 					Settings.Instance.Radius.Acct_Interim_Interval);
 
-				foreach (AccountingInfo Info2 in Disconnected)
+				foreach (AccountingInfo DisconnectedInfo in Disconnected)
 				{
-					AccountingInfo Info1 = Info2;
+					AccountingInfo Info = DisconnectedInfo;
 
-					DAL.SetDisconnect(Info1);
+					DAL.SetDisconnect(Info);
 
-					DAL.SetStop(ref Info1);
+					DAL.SetStop(ref Info);
 
 					//calculate charges
-					if ((Info1.MinuteFee1 + Info1.MinuteFee2 + Info1.KByteFee) > 0)
+					if ((Info.MinuteFee1 + Info.MinuteFee2 + Info.KByteFee) > 0)
 					{
 						decimal Factor = 1;
 						//by minute or seconds
@@ -720,14 +720,14 @@ namespace BusLayer
 
 						// As in AccountingStop the per-minute fees are scaled by Factor; no surcharges
 						// are added, since there is no packet to match them against.
-						decimal Amount = Info1.MinuteFee1/Factor * Info1.Seconds1 + Info1.MinuteFee2/Factor * 
-							Info1.Seconds2 + Info1.KByteFee * Info1.Bandwidth;
+						decimal Amount = Info.MinuteFee1/Factor * Info.Seconds1 + Info.MinuteFee2/Factor * 
+							Info.Seconds2 + Info.KByteFee * Info.Bandwidth;
 
 						//post-paid, thus this is an update balance
-						DAL.UpdateBalance(Info1.CustomerID, Amount);
+						DAL.UpdateBalance(Info.CustomerID, Amount);
 					}
 					
-					Utilities.WriteTraceLogError("User \"" + Info1.LoginID + 
+					Utilities.WriteTraceLogError("User \"" + Info.LoginID + 
 						"\" was removed from Connected table.");
 				}
 			}
@@ -736,9 +736,9 @@ namespace BusLayer
 			if (Settings.Instance.Radius.Enable_Disconnect_Message || 
 				Settings.Instance.Radius.Enable_CoA_Request) 
 			{
-				List<ConnectedInfo> Ci = DAL.GetConnectedUsersToCheck();
+				List<ConnectedInfo> Connected = DAL.GetConnectedUsersToCheck();
 
-				foreach (ConnectedInfo ci in Ci)
+				foreach (ConnectedInfo ci in Connected)
 				{
 					ClientInfo Client = Settings.Instance.Clients.GetClient(ci.NasIP);
 					if (Client == null)
@@ -831,19 +831,19 @@ namespace BusLayer
 				return null;
 			}
 			
-			MailMessage Mmessage = new MailMessage();
+			MailMessage Message = new MailMessage();
 			//1st level
 			foreach (XmlNode nx in xDoc.DocumentElement.ChildNodes)
 			{
 				switch (nx.Name.ToLower())
 				{
 					case "from":
-						Mmessage.From = new MailAddress(nx.InnerText);
+						Message.From = new MailAddress(nx.InnerText);
 						break;
 
 
 					case "subject":
-						Mmessage.Subject = nx.InnerText;
+						Message.Subject = nx.InnerText;
 						break;
 
 					
@@ -851,7 +851,7 @@ namespace BusLayer
 						foreach (XmlNode nx2 in nx.ChildNodes)
 						{
 							// Each child of the body node becomes one line of the message text.
-							Mmessage.Body += nx2.InnerText + Environment.NewLine;
+							Message.Body += nx2.InnerText + Environment.NewLine;
 						}
 						break;
 
@@ -859,7 +859,7 @@ namespace BusLayer
 				}
 			}
 
-			return Mmessage;
+			return Message;
 		}
 		
 		#region private methods
@@ -879,14 +879,14 @@ namespace BusLayer
 			TimeSpan StartTime, TimeSpan EndTime, 
 			decimal Fee1, decimal Fee2)
 		{
-			TimeSpan TempCurrentTime;
+			TimeSpan PeriodEnd;
 			uint AllowedSeconds;
 			decimal Fee;
 			
 			if ((TimeSpan.Compare(StartTime, CurrentTime) <= 0) && (TimeSpan.Compare(CurrentTime, EndTime) <= 0))
 			{
 				Fee = Fee1;
-				TempCurrentTime = EndTime;
+				PeriodEnd = EndTime;
 			}
 			else
 			{
@@ -894,11 +894,11 @@ namespace BusLayer
 				//before?, then after?
 				if (TimeSpan.Compare(StartTime, CurrentTime) > 0)
 				{
-					TempCurrentTime = StartTime;
+					PeriodEnd = StartTime;
 				}
 				else
 				{
-					TempCurrentTime = new TimeSpan(23, 59, 59);
+					PeriodEnd = new TimeSpan(23, 59, 59);
 				}
 			}
 									
@@ -910,7 +910,7 @@ namespace BusLayer
 			Fee = Fee / 60;
 			//get seconds
 			AllowedSeconds = Convert.ToUInt32(
-				TempCurrentTime.Subtract(CurrentTime).TotalSeconds) + 1;
+				PeriodEnd.Subtract(CurrentTime).TotalSeconds) + 1;
 
 			// Example: Fee1 = 1.20 per minute is 0.02 per second; 600 seconds left in the period
 			// cost 12.00. With a balance of 5.00 the result is 5.00 / 0.02 = 250 seconds and the
@@ -926,7 +926,7 @@ namespace BusLayer
 			Balance -= (AllowedSeconds * Fee);
 			
 			//recurrency
-			CurrentTime = TempCurrentTime.Add(TimeSpan.FromSeconds(1));
+			CurrentTime = PeriodEnd.Add(TimeSpan.FromSeconds(1));
 			
 			//standardize: at max, hours: 24, minutes: 59, seconds: 59
 			if (CurrentTime.Days > 0)
@@ -956,9 +956,9 @@ namespace BusLayer
 			{
 				// Every matching surcharge adds to the total. Type 0 raises both per-minute fees;
 				// any other type is a fixed per-call amount.
-				bool R = Packet.EvaluateAttribute(sur.EvalName, sur.EvalType, sur.EvalValue);
+				bool Matches = Packet.EvaluateAttribute(sur.EvalName, sur.EvalType, sur.EvalValue);
 
-				if (R)
+				if (Matches)
 				{
 					if (sur.Type == (int)SurchargeType.PerMinute)
 					{

@@ -386,7 +386,7 @@ namespace BusLayer
         public HybridDictionary LoadSurcharges(long ServiceID)
         {
             HybridDictionary Items = new HybridDictionary();
-            Surcharge Attrib;
+            Surcharge Item;
             int Counter = 0;
 
 			try 
@@ -406,13 +406,13 @@ namespace BusLayer
 								// The counter keys keep the surcharges in OrderId order.
 								Counter++;
 
-								Attrib = new Surcharge(Convert.ToDecimal(Reader["Surcharge"]),
+								Item = new Surcharge(Convert.ToDecimal(Reader["Surcharge"]),
 									Convert.ToInt32(Reader["SurchargeType"]),
 									Reader["EvaluateAttribName"].ToString(),
 									(RADIUS.Common.Enums.EvaluationType)Enum.Parse(typeof(RADIUS.Common.Enums.EvaluationType), (Reader["EvaluateType"]).ToString()),
 									Reader["EvaluateValue"].ToString());
 
-								Items.Add(Counter, Attrib);
+								Items.Add(Counter, Item);
 							}
 						}
 					}
@@ -656,14 +656,14 @@ namespace BusLayer
 
             // There is one parameter per address, so the IN list grows with the input size. SQL
             // Server caps the number of parameters in a single request at about 2100.
-            string set = "UPDATE Customers Set Email_Sent=1 WHERE Email IN ("+(string.Join(",", ParamNames))+")";
+            string CommandText = "UPDATE Customers Set Email_Sent=1 WHERE Email IN ("+(string.Join(",", ParamNames))+")";
 
             try 
 			{
                 using (SqlConnection Conn = new SqlConnection(ConnStr)) 
 				{
 					Conn.Open();
-                    using (SqlCommand Command = new SqlCommand(set, Conn)) 
+                    using (SqlCommand Command = new SqlCommand(CommandText, Conn)) 
                     {
                         for (int i = 0; i < Emails.Count; i++)
                         {
