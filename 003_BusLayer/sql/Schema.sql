@@ -274,7 +274,8 @@ CREATE PROCEDURE SetStop
     @BySeconds int
 AS
 BEGIN
-    DECLARE @CustomerID int, @ServiceID int, @Start datetime, @S int, @E int, @T1 int, @T2 int,
+    DECLARE @CustomerID int, @ServiceID int, @Start datetime, @PeriodStart int, @PeriodEnd int,
+        @StartInPeriod int, @StopInPeriod int,
         @Seconds1 int, @Seconds2 int, @MinTime int, @MinTime2 int, @Bandwidth int,
         @KByteFee decimal(18,4), @MinuteFee1 decimal(18,4), @MinuteFee2 decimal(18,4),
         @EnableSurcharges bit
@@ -282,14 +283,14 @@ BEGIN
     FROM Logins L JOIN Customers C ON C.ID = L.CustomerID WHERE L.LoginID = @LoginID
     IF @CustomerID IS NULL RETURN
 
-    SELECT @S = 0, @E = 0, @MinTime = 0, @MinTime2 = 0, @KByteFee = 0, @MinuteFee1 = 0,
+    SELECT @PeriodStart = 0, @PeriodEnd = 0, @MinTime = 0, @MinTime2 = 0, @KByteFee = 0, @MinuteFee1 = 0,
         @MinuteFee2 = 0, @EnableSurcharges = 0
-    SELECT @S = DATEPART(hour, StartTime) * 3600 + DATEPART(minute, StartTime) * 60 + DATEPART(second, StartTime),
-        @E = DATEPART(hour, EndTime) * 3600 + DATEPART(minute, EndTime) * 60 + DATEPART(second, EndTime),
+    SELECT @PeriodStart = DATEPART(hour, StartTime) * 3600 + DATEPART(minute, StartTime) * 60 + DATEPART(second, StartTime),
+        @PeriodEnd = DATEPART(hour, EndTime) * 3600 + DATEPART(minute, EndTime) * 60 + DATEPART(second, EndTime),
         @MinTime = MinTime, @MinTime2 = MinTime2, @KByteFee = KByteFee, @MinuteFee1 = MinuteFee,
         @MinuteFee2 = MinuteFee2, @EnableSurcharges = EnableSurcharges
     FROM Services WHERE ID = @ServiceID
-    IF @E < @S SET @E = @S
+    IF @PeriodEnd < @PeriodStart SET @PeriodEnd = @PeriodStart
     IF @VoIP = 1
         SELECT @MinuteFee1 = Price, @MinuteFee2 = Price FROM VoIPPrices
         WHERE ServiceID = @ServiceID AND CountryCode = SUBSTRING(@DialedNumber, 1, LEN(CountryCode))
@@ -298,13 +299,13 @@ BEGIN
     -- period-1 seconds: the window of every midnight passed, less the part before the start
     -- and after the stop
     SET @Start = DATEADD(second, -@Minutes, @StopTime)
-    SET @T1 = DATEPART(hour, @Start) * 3600 + DATEPART(minute, @Start) * 60 + DATEPART(second, @Start) - @S
-    SET @T2 = DATEPART(hour, @StopTime) * 3600 + DATEPART(minute, @StopTime) * 60 + DATEPART(second, @StopTime) - @S
-    IF @T1 < 0 SET @T1 = 0
-    IF @T1 > @E - @S SET @T1 = @E - @S
-    IF @T2 < 0 SET @T2 = 0
-    IF @T2 > @E - @S SET @T2 = @E - @S
-    SET @Seconds1 = DATEDIFF(day, @Start, @StopTime) * (@E - @S) + @T2 - @T1
+    SET @StartInPeriod = DATEPART(hour, @Start) * 3600 + DATEPART(minute, @Start) * 60 + DATEPART(second, @Start) - @PeriodStart
+    SET @StopInPeriod = DATEPART(hour, @StopTime) * 3600 + DATEPART(minute, @StopTime) * 60 + DATEPART(second, @StopTime) - @PeriodStart
+    IF @StartInPeriod < 0 SET @StartInPeriod = 0
+    IF @StartInPeriod > @PeriodEnd - @PeriodStart SET @StartInPeriod = @PeriodEnd - @PeriodStart
+    IF @StopInPeriod < 0 SET @StopInPeriod = 0
+    IF @StopInPeriod > @PeriodEnd - @PeriodStart SET @StopInPeriod = @PeriodEnd - @PeriodStart
+    SET @Seconds1 = DATEDIFF(day, @Start, @StopTime) * (@PeriodEnd - @PeriodStart) + @StopInPeriod - @StartInPeriod
     SET @Seconds2 = @Minutes - @Seconds1
     IF @BySeconds = 0
     BEGIN
