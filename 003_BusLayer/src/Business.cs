@@ -503,7 +503,7 @@ namespace BusLayer
 										StartTime, EndTime, li.MinuteFee, li.MinuteFee2);
 
 									//User cannot have more time than the one already issued to him
-									if (Convert.ToInt64(Info.TotalTime) > AllowedSeconds)
+									if (Info.TotalTime > AllowedSeconds)
 									{
 										this.SendDisconnectMessage(ci, Client);
 									}
@@ -915,7 +915,7 @@ namespace BusLayer
 			// Example: Fee1 = 1.20 per minute is 0.02 per second; 600 seconds left in the period
 			// cost 12.00. With a balance of 5.00 the result is 5.00 / 0.02 = 250 seconds and the
 			// recursion stops.
-			if (Convert.ToDecimal(AllowedSeconds) * Fee > Balance)
+			if (AllowedSeconds * Fee > Balance)
 			{
 				AllowedSeconds = Convert.ToUInt32(Balance / Fee);
 				return AllowedSeconds;
