@@ -16,29 +16,18 @@ namespace CallaVel
 
     public partial class SettingsForm : Form
     {
-        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-    private void txtUDPPacketQueueLength_Validating(object sender, CancelEventArgs e)
+        private void txtUDPPacketQueueLength_Validating(object sender, CancelEventArgs e)
         {
-            #region "var" declarations
-
             string error;
-
-            #endregion
-
-            #region if ...
 
             // Empty text and anything outside the Int32 range fail here; negative values and
             // surrounding whitespace still parse and pass.
-            if ( false == int.TryParse(this.txtUDPPacketQueueLength.Text, out int result) )
+            if (!int.TryParse(this.txtUDPPacketQueueLength.Text, out int result))
             {
                 // Show the service tab first, so the field that is about to keep focus is visible.
                 this.tabControl1.SelectedTab = this.tabPageService;
 
-                #region error declarations
-
                 error = "UDP packet queue length should contain maximum 5 numbers";
-
-                #endregion
 
                 // Assignment replaces any earlier text in Tag.
                 this.errors.Tag = error + Environment.NewLine;
@@ -53,12 +42,9 @@ namespace CallaVel
                 // An empty message clears the error mark.
                 this.errors.SetError(txtUDPPacketQueueLength, string.Empty);
             }
-
-            #endregion
         }
 
-        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-    private void buttonModifyUsernameRules_Click(object sender, EventArgs e)
+        private void buttonModifyUsernameRules_Click(object sender, EventArgs e)
         {
             using (UserNameRulesForm form = new UserNameRulesForm())
             {
