@@ -18,7 +18,7 @@ namespace LansaTor
         private IContainer components;
         internal TextBox PasswordBox;
         internal GroupBox ServicePanel;
-        internal Label ServiceStatusLabel;
+        internal Label CompletionLabel;
         internal TextBox NameBox;
         internal Label PasswordLabel;
         internal Label NameLabel;
@@ -242,11 +242,11 @@ namespace LansaTor
                     this.InstructionLabel.Text = "Thank you very much for upgrading. Please take care to protect your key, as we do not provide replacements.";
                     if (this.AutomaticOption.Checked)
                     {
-                        this.ServiceStatusLabel.Text = "Thank you very much for trying our product. Once you purchase it, we'll give you a free upgrade to the production software. Nice, right?";
+                        this.CompletionLabel.Text = "Thank you very much for trying our product. Once you purchase it, we'll give you a free upgrade to the production software. Nice, right?";
                     }
                     else
                     {
-                        this.ServiceStatusLabel.Text = "Thank you very much for registering your trial of the product. You will not need to do this again.";
+                        this.CompletionLabel.Text = "Thank you very much for registering your trial of the product. You will not need to do this again.";
                     }
                     this.ServicePanel.Location = new Point(0x18, 0x48);
                     this.ExitButton.Text = "Finish";
@@ -418,7 +418,7 @@ namespace LansaTor
         {
             this.PasswordBox = new TextBox();
             this.ServicePanel = new GroupBox();
-            this.ServiceStatusLabel = new Label();
+            this.CompletionLabel = new Label();
             this.NameBox = new TextBox();
             this.PasswordLabel = new Label();
             this.NameLabel = new Label();
@@ -445,18 +445,18 @@ namespace LansaTor
             this.PasswordBox.Size = new Size(160, 0x14);
             this.PasswordBox.TabIndex = 3;
             this.ServicePanel.Controls.Add(this.ServiceCheckBox);
-            this.ServicePanel.Controls.Add(this.ServiceStatusLabel);
+            this.ServicePanel.Controls.Add(this.CompletionLabel);
             this.ServicePanel.Location = new Point(0x19d, 0x174);
             this.ServicePanel.Name = "GroupBox4";
             this.ServicePanel.Size = new Size(0x150, 0x68);
             this.ServicePanel.TabIndex = 0x17;
             this.ServicePanel.TabStop = false;
             this.ServicePanel.Text = "Thank you";
-            this.ServiceStatusLabel.Location = new Point(0x1d, 0x19);
-            this.ServiceStatusLabel.Name = "Label3";
-            this.ServiceStatusLabel.Size = new Size(0x118, 40);
-            this.ServiceStatusLabel.TabIndex = 0;
-            this.ServiceStatusLabel.Text = "Thank you for registering.";
+            this.CompletionLabel.Location = new Point(0x1d, 0x19);
+            this.CompletionLabel.Name = "Label3";
+            this.CompletionLabel.Size = new Size(0x118, 40);
+            this.CompletionLabel.TabIndex = 0;
+            this.CompletionLabel.Text = "Thank you for registering.";
             this.NameBox.Location = new Point(0x68, 0x20);
             this.NameBox.Name = "CompanyName";
             this.NameBox.Size = new Size(160, 0x14);
