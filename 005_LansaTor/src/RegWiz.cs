@@ -43,7 +43,7 @@ namespace LansaTor
             // Shrinks the form to 392x278, overriding the larger ClientSize set in
             // InitializeComponent. The designer places every panel at x = 413, which lies outside
             // this smaller window.
-            base.Size = new Size(0x188, 0x116);
+            base.Size = new Size(392, 278);
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
@@ -192,7 +192,7 @@ namespace LansaTor
             // back to (24, 72).
             foreach (GroupBox box in this.controlPages.Values)
             {
-                box.Location = new Point(0x3e8, 0x3e8);
+                box.Location = new Point(1000, 1000);
             }
             // The automatic path must send empty name and key values, so any text typed earlier is
             // wiped on every redraw.
@@ -205,7 +205,7 @@ namespace LansaTor
             {
                 case RegistrationStep.Licensing:
                     this.InstructionLabel.Text = "Bring It";
-                    this.LicensePanel.Location = new Point(0x18, 0x48);
+                    this.LicensePanel.Location = new Point(24, 72);
                     this.BackButton.Enabled = false;
                     // Needed when coming back to this page, because the CheckedChanged handlers
                     // only fire on a change.
@@ -214,7 +214,7 @@ namespace LansaTor
 
                 case RegistrationStep.TrialDisclaimer:
                     this.InstructionLabel.Text = "When you try out Melretro, you may freely install and use it for 45 days on a single machine.\n\nIf you decide to continue using it after the 45 day trial period, please come back to this tool and follow our registration procedure. You may register the number of clients you have purchased ONLY.\n\nIf you register more clients than you have purchased, we will demand the purchase of these clients immediately.";
-                    this.CredentialsPanel.Location = new Point(0x18, 0x48);
+                    this.CredentialsPanel.Location = new Point(24, 72);
                     this.BackButton.Enabled = true;
                     this.NextButton.Enabled = true;
                     break;
@@ -222,7 +222,7 @@ namespace LansaTor
                 case RegistrationStep.ElectronicRegistration:
                     this.InstructionLabel.Text = "We will register your license one of two ways:\n\nUsing an electronic license, or we will present you with a license to fax to Melretro as an attachment.\n\nPlease note the electronic registration will not work if you do not have an active internet connection.";
                     this.StatusLabel.Text = "Contacting the Melretro licensing server, please wait...";
-                    this.StatusPanel.Location = new Point(0x18, 0x48);
+                    this.StatusPanel.Location = new Point(24, 72);
                     // All buttons are disabled while the blocking call runs, so the user cannot
                     // navigate away or close the form mid-request.
                     this.BackButton.Enabled = false;
@@ -248,7 +248,7 @@ namespace LansaTor
                     {
                         this.CompletionLabel.Text = "Thank you very much for registering your trial of the product. You will not need to do this again.";
                     }
-                    this.ServicePanel.Location = new Point(0x18, 0x48);
+                    this.ServicePanel.Location = new Point(24, 72);
                     this.ExitButton.Text = "Finish";
                     // The checkbox text reflects the service state at the moment this page is
                     // shown. It is not refreshed later.
@@ -439,125 +439,125 @@ namespace LansaTor
             this.CredentialsPanel.SuspendLayout();
             this.LicensePanel.SuspendLayout();
             base.SuspendLayout();
-            this.PasswordBox.Location = new Point(0x68, 0x40);
+            this.PasswordBox.Location = new Point(104, 64);
             this.PasswordBox.Name = "Key";
             this.PasswordBox.PasswordChar = '*';
-            this.PasswordBox.Size = new Size(160, 0x14);
+            this.PasswordBox.Size = new Size(160, 20);
             this.PasswordBox.TabIndex = 3;
             this.ServicePanel.Controls.Add(this.ServiceCheckBox);
             this.ServicePanel.Controls.Add(this.CompletionLabel);
-            this.ServicePanel.Location = new Point(0x19d, 0x174);
+            this.ServicePanel.Location = new Point(413, 372);
             this.ServicePanel.Name = "GroupBox4";
-            this.ServicePanel.Size = new Size(0x150, 0x68);
-            this.ServicePanel.TabIndex = 0x17;
+            this.ServicePanel.Size = new Size(336, 104);
+            this.ServicePanel.TabIndex = 23;
             this.ServicePanel.TabStop = false;
             this.ServicePanel.Text = "Thank you";
-            this.CompletionLabel.Location = new Point(0x1d, 0x19);
+            this.CompletionLabel.Location = new Point(29, 25);
             this.CompletionLabel.Name = "Label3";
-            this.CompletionLabel.Size = new Size(0x118, 40);
+            this.CompletionLabel.Size = new Size(280, 40);
             this.CompletionLabel.TabIndex = 0;
             this.CompletionLabel.Text = "Thank you for registering.";
-            this.NameBox.Location = new Point(0x68, 0x20);
+            this.NameBox.Location = new Point(104, 32);
             this.NameBox.Name = "CompanyName";
-            this.NameBox.Size = new Size(160, 0x14);
+            this.NameBox.Size = new Size(160, 20);
             this.NameBox.TabIndex = 2;
-            this.PasswordLabel.Location = new Point(0x20, 0x40);
+            this.PasswordLabel.Location = new Point(32, 64);
             this.PasswordLabel.Name = "Label4";
-            this.PasswordLabel.Size = new Size(0x40, 0x10);
+            this.PasswordLabel.Size = new Size(64, 16);
             this.PasswordLabel.TabIndex = 1;
             this.PasswordLabel.Text = "New Melretro Key: ";
             this.PasswordLabel.TextAlign = ContentAlignment.MiddleRight;
-            this.NameLabel.Location = new Point(0x20, 0x20);
+            this.NameLabel.Location = new Point(32, 32);
             this.NameLabel.Name = "Label1";
-            this.NameLabel.Size = new Size(0x40, 0x10);
+            this.NameLabel.Size = new Size(64, 16);
             this.NameLabel.TabIndex = 0;
             this.NameLabel.Text = "Company name: ";
             this.NameLabel.TextAlign = ContentAlignment.MiddleRight;
             this.StatusPanel.Controls.Add(this.StatusLabel);
-            this.StatusPanel.Location = new Point(0x19d, 0xfc);
+            this.StatusPanel.Location = new Point(413, 252);
             this.StatusPanel.Name = "GroupBox2";
-            this.StatusPanel.Size = new Size(0x150, 0x68);
-            this.StatusPanel.TabIndex = 0x16;
+            this.StatusPanel.Size = new Size(336, 104);
+            this.StatusPanel.TabIndex = 22;
             this.StatusPanel.TabStop = false;
             this.StatusPanel.Text = "Electronic Registration";
-            this.StatusLabel.Location = new Point(0x20, 0x28);
+            this.StatusLabel.Location = new Point(32, 40);
             this.StatusLabel.Name = "Label2";
-            this.StatusLabel.Size = new Size(0x118, 40);
+            this.StatusLabel.Size = new Size(280, 40);
             this.StatusLabel.TabIndex = 0;
             this.StatusLabel.Text = "Please wait...";
             this.CredentialsPanel.Controls.Add(this.PasswordBox);
             this.CredentialsPanel.Controls.Add(this.NameBox);
             this.CredentialsPanel.Controls.Add(this.PasswordLabel);
             this.CredentialsPanel.Controls.Add(this.NameLabel);
-            this.CredentialsPanel.Location = new Point(0x19d, 0x84);
+            this.CredentialsPanel.Location = new Point(413, 132);
             this.CredentialsPanel.Name = "GroupBox3";
-            this.CredentialsPanel.Size = new Size(0x150, 0x68);
-            this.CredentialsPanel.TabIndex = 0x15;
+            this.CredentialsPanel.Size = new Size(336, 104);
+            this.CredentialsPanel.TabIndex = 21;
             this.CredentialsPanel.TabStop = false;
             this.CredentialsPanel.Text = "Trial Disclaimer";
             this.LicensePanel.Controls.Add(this.InfoLink);
             this.LicensePanel.Controls.Add(this.ManualOption);
             this.LicensePanel.Controls.Add(this.AutomaticOption);
-            this.LicensePanel.Location = new Point(0x19d, 12);
+            this.LicensePanel.Location = new Point(413, 12);
             this.LicensePanel.Name = "GroupBox1";
-            this.LicensePanel.Size = new Size(0x150, 0x68);
+            this.LicensePanel.Size = new Size(336, 104);
             this.LicensePanel.TabIndex = 20;
             this.LicensePanel.TabStop = false;
             this.LicensePanel.Text = "Licensing";
-            this.InfoLink.Location = new Point(0x20, 80);
+            this.InfoLink.Location = new Point(32, 80);
             this.InfoLink.Name = "lnk_NoLicense";
-            this.InfoLink.Size = new Size(0xc0, 0x10);
-            this.InfoLink.TabIndex = 0x11;
+            this.InfoLink.Size = new Size(192, 16);
+            this.InfoLink.TabIndex = 17;
             this.InfoLink.TabStop = true;
             this.InfoLink.Text = "I don't know what any of this means";
             this.InfoLink.LinkClicked += new LinkLabelLinkClickedEventHandler(this.InfoLink_LinkClicked);
-            this.ManualOption.Location = new Point(0x20, 0x30);
+            this.ManualOption.Location = new Point(32, 48);
             this.ManualOption.Name = "NewLicense";
-            this.ManualOption.Size = new Size(0x88, 0x18);
+            this.ManualOption.Size = new Size(136, 24);
             this.ManualOption.TabIndex = 11;
             this.ManualOption.Text = "New license";
             this.ManualOption.CheckedChanged += new EventHandler(this.ManualOption_CheckedChanged);
-            this.AutomaticOption.Location = new Point(0x20, 0x18);
+            this.AutomaticOption.Location = new Point(32, 24);
             this.AutomaticOption.Name = "Upgrade";
-            this.AutomaticOption.Size = new Size(0x88, 0x18);
+            this.AutomaticOption.Size = new Size(136, 24);
             this.AutomaticOption.TabIndex = 12;
             this.AutomaticOption.Text = "Existing license";
             this.AutomaticOption.CheckedChanged += new EventHandler(this.AutomaticOption_CheckedChanged);
             this.ExitButton.DialogResult = DialogResult.Cancel;
-            this.ExitButton.Location = new Point(0x12d, 0xd4);
+            this.ExitButton.Location = new Point(301, 212);
             this.ExitButton.Name = "nextButton";
-            this.ExitButton.Size = new Size(0x48, 0x17);
-            this.ExitButton.TabIndex = 0x13;
+            this.ExitButton.Size = new Size(72, 23);
+            this.ExitButton.TabIndex = 19;
             this.ExitButton.Text = "Next";
             this.ExitButton.Click += new EventHandler(this.FinishButton_Click);
-            this.NextButton.Location = new Point(0xd5, 0xd4);
+            this.NextButton.Location = new Point(213, 212);
             this.NextButton.Name = "agreeButton";
-            this.NextButton.Size = new Size(0x48, 0x17);
-            this.NextButton.TabIndex = 0x11;
+            this.NextButton.Size = new Size(72, 23);
+            this.NextButton.TabIndex = 17;
             this.NextButton.Text = "Agree";
             this.NextButton.Click += new EventHandler(this.NextButton_Click);
-            this.BackButton.Location = new Point(0x7d, 0xd4);
+            this.BackButton.Location = new Point(125, 212);
             this.BackButton.Name = "finButton";
-            this.BackButton.Size = new Size(0x48, 0x17);
-            this.BackButton.TabIndex = 0x12;
+            this.BackButton.Size = new Size(72, 23);
+            this.BackButton.TabIndex = 18;
             this.BackButton.Text = "Finish";
             this.BackButton.Click += new EventHandler(this.BackButton_Click);
-            this.InstructionLabel.Location = new Point(0x15, 12);
+            this.InstructionLabel.Location = new Point(21, 12);
             this.InstructionLabel.Name = "infoLabel";
-            this.InstructionLabel.Size = new Size(0x170, 0x38);
-            this.InstructionLabel.TabIndex = 0x10;
+            this.InstructionLabel.Size = new Size(368, 56);
+            this.InstructionLabel.TabIndex = 16;
             this.InstructionLabel.Text = "Bring it.";
             this.ServiceCheckBox.AutoSize = true;
             this.ServiceCheckBox.Checked = true;
             this.ServiceCheckBox.CheckState = CheckState.Checked;
-            this.ServiceCheckBox.Location = new Point(0x20, 0x45);
+            this.ServiceCheckBox.Location = new Point(32, 69);
             this.ServiceCheckBox.Name = "checkBox1";
-            this.ServiceCheckBox.Size = new Size(80, 0x11);
+            this.ServiceCheckBox.Size = new Size(80, 17);
             this.ServiceCheckBox.TabIndex = 1;
             this.ServiceCheckBox.Text = "Restart the Melretro service";
             this.ServiceCheckBox.UseVisualStyleBackColor = true;
             base.AutoScaleMode = AutoScaleMode.Inherit;
-            base.ClientSize = new Size(0x302, 0x1e8);
+            base.ClientSize = new Size(770, 488);
             base.Controls.Add(this.ServicePanel);
             base.Controls.Add(this.StatusPanel);
             base.Controls.Add(this.CredentialsPanel);
