@@ -1,4 +1,4 @@
-<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="AutoDel.cs" Inherits="RalveRen.Customers.AutoDel" %>
+<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="AutoDel.aspx.cs" Inherits="RalveRen.Customers.AutoDel" %>
 <asp:Content ContentPlaceHolderID="title" runat="server">Delete Customers</asp:Content>
 <asp:Content ContentPlaceHolderID="contents" runat="server">
     <asp:Label ID="lblMessage" runat="server" Visible="false" /><br />

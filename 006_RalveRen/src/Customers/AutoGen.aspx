@@ -1,4 +1,4 @@
-<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="AutoGen.cs" Inherits="RalveRen.Customers.AutoGen" %>
+<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="AutoGen.aspx.cs" Inherits="RalveRen.Customers.AutoGen" %>
 <asp:Content ContentPlaceHolderID="title" runat="server">Generate Customers</asp:Content>
 <asp:Content ContentPlaceHolderID="help" runat="server"><asp:HyperLink ID="lnkHelp" runat="server" Text="Help" /></asp:Content>
 <asp:Content ContentPlaceHolderID="contents" runat="server">

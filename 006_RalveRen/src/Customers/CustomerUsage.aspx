@@ -1,4 +1,4 @@
-<%@ Page Language="C#" AutoEventWireup="true" CodeBehind="CustomerUsage.cs" Inherits="RalveRen.Customers.CustomerUsage" %>
+<%@ Page Language="C#" AutoEventWireup="true" CodeBehind="CustomerUsage.aspx.cs" Inherits="RalveRen.Customers.CustomerUsage" %>
 <html>
 <head runat="server"><title>Customer Usage</title></head>
 <body>

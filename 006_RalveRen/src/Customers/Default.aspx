@@ -1,4 +1,4 @@
-<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="Default.cs" Inherits="RalveRen.Customers.Default" %>
+<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="Default.aspx.cs" Inherits="RalveRen.Customers.Default" %>
 <asp:Content ContentPlaceHolderID="title" runat="server">Customers</asp:Content>
 <asp:Content ContentPlaceHolderID="help" runat="server"><asp:HyperLink ID="lnkHelp" runat="server" Text="Help" /></asp:Content>
 <asp:Content ContentPlaceHolderID="contents" runat="server">

@@ -1,4 +1,4 @@
-<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="_default.cs" Inherits="RalveRen.Operators._default" %>
+<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="default.aspx.cs" Inherits="RalveRen.Operators._default" %>
 <asp:Content ContentPlaceHolderID="title" runat="server">Operators</asp:Content>
 <asp:Content ContentPlaceHolderID="help" runat="server"><asp:HyperLink ID="lnkHelp" runat="server" Text="Help" /></asp:Content>
 <asp:Content ContentPlaceHolderID="contents" runat="server">

@@ -1,4 +1,4 @@
-<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="CompanyUsage.cs" Inherits="RalveRen.Reports.CompanyUsage" %>
+<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="CompanyUsage.aspx.cs" Inherits="RalveRen.Reports.CompanyUsage" %>
 <asp:Content ContentPlaceHolderID="title" runat="server">Company Usage</asp:Content>
 <asp:Content ContentPlaceHolderID="help" runat="server"><asp:HyperLink ID="lnkHelp" runat="server" Text="Help" /></asp:Content>
 <asp:Content ContentPlaceHolderID="contents" runat="server">

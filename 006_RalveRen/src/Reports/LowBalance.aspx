@@ -1,4 +1,4 @@
-<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="LowBalance.cs" Inherits="RalveRen.Reports.LowBalance" %>
+<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="LowBalance.aspx.cs" Inherits="RalveRen.Reports.LowBalance" %>
 <asp:Content ContentPlaceHolderID="title" runat="server">Low Balance</asp:Content>
 <asp:Content ContentPlaceHolderID="help" runat="server"><asp:HyperLink ID="lnkHelp" runat="server" Text="Help" /></asp:Content>
 <asp:Content ContentPlaceHolderID="contents" runat="server">

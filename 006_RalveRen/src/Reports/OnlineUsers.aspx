@@ -1,4 +1,4 @@
-<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="OnlineUsers.cs" Inherits="RalveRen.Reports.OnlineUsers" %>
+<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="OnlineUsers.aspx.cs" Inherits="RalveRen.Reports.OnlineUsers" %>
 <asp:Content ContentPlaceHolderID="title" runat="server">Online Users</asp:Content>
 <asp:Content ContentPlaceHolderID="help" runat="server"><asp:HyperLink ID="lnkHelp" runat="server" Text="Help" /></asp:Content>
 <asp:Content ContentPlaceHolderID="contents" runat="server">

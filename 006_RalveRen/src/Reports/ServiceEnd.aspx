@@ -1,4 +1,4 @@
-<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="ServiceEnd.cs" Inherits="RalveRen.Reports.ServiceEnd" %>
+<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="ServiceEnd.aspx.cs" Inherits="RalveRen.Reports.ServiceEnd" %>
 <asp:Content ContentPlaceHolderID="title" runat="server">Service End</asp:Content>
 <asp:Content ContentPlaceHolderID="help" runat="server"><asp:HyperLink ID="lnkHelp" runat="server" Text="Help" /></asp:Content>
 <asp:Content ContentPlaceHolderID="contents" runat="server">

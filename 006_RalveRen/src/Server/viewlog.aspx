@@ -1,4 +1,4 @@
-<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="ViewLog.aspx.cs" Inherits="RalveRen.Server.ViewLog" %>
+<%@ Page Language="C#" MasterPageFile="~/RalveRen.master" AutoEventWireup="true" CodeBehind="viewlog.aspx.cs" Inherits="RalveRen.Server.ViewLog" %>
 <asp:Content ContentPlaceHolderID="title" runat="server">Server Log</asp:Content>
 <asp:Content ContentPlaceHolderID="help" runat="server"><asp:HyperLink ID="lnkHelp" runat="server" Text="Help" /></asp:Content>
 <asp:Content ContentPlaceHolderID="contents" runat="server">

@@ -1,4 +1,4 @@
-<%@ Page Language="C#" AutoEventWireup="true" CodeBehind="EditAttrib.aspx.cs" Inherits="RalveRen.Services.EditAttrib" %>
+<%@ Page Language="C#" AutoEventWireup="true" CodeBehind="editAttrib.aspx.cs" Inherits="RalveRen.Services.EditAttrib" %>
 <html>
 <head runat="server"><title>Custom Attribute</title></head>
 <body>

@@ -1,4 +1,4 @@
-<%@ Page Language="C#" AutoEventWireup="true" CodeBehind="EditSurcharge.aspx.cs" Inherits="RalveRen.Services.EditSurcharge" %>
+<%@ Page Language="C#" AutoEventWireup="true" CodeBehind="editSurcharge.aspx.cs" Inherits="RalveRen.Services.EditSurcharge" %>
 <html>
 <head runat="server"><title>Surcharge</title></head>
 <body>
