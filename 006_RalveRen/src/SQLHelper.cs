@@ -19,7 +19,7 @@ namespace RalveRen
                 {
                     cmd.CommandType = CommandType.Text;
                     if (parameters != null) cmd.Parameters.AddRange(parameters);
-                    affectedRows = (int)cmd.ExecuteNonQuery();
+                    affectedRows = cmd.ExecuteNonQuery();
                 }
                 cn.Close();
             }
