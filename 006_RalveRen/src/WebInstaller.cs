@@ -38,19 +38,19 @@ namespace RalveRen
                     config.ConnectionStrings.ConnectionStrings["MelretroRADIUS"] == null)
                     throw new ApplicationException("Connection string MelretroRADIUS was not found in web.config file");
 
-                string[] connectionPlaceholders = config.ConnectionStrings.ConnectionStrings["MelretroRADIUS"].ConnectionString.Split(';');
+                string[] connectionParts = config.ConnectionStrings.ConnectionStrings["MelretroRADIUS"].ConnectionString.Split(';');
                 string server = "";
 
-                for (int c = 0; c < connectionPlaceholders.Length; c++)
+                for (int c = 0; c < connectionParts.Length; c++)
                 {
-                    string connectionPlaceholder = connectionPlaceholders[c];
+                    string connectionPart = connectionParts[c];
 
-                    if (string.IsNullOrEmpty(connectionPlaceholder))
+                    if (string.IsNullOrEmpty(connectionPart))
                     {
                         continue;
                     }
 
-                    if (connectionPlaceholder.Trim().ToLower().StartsWith("server="))
+                    if (connectionPart.Trim().ToLower().StartsWith("server="))
                     {
                         server = "server=" + this.Context.Parameters["server"].Trim();
 
@@ -60,14 +60,14 @@ namespace RalveRen
                             server += "," + port;
                         }
 
-                        connectionPlaceholders[c] = server;
+                        connectionParts[c] = server;
 
                         break;
                     }
                 }
 
                 config.ConnectionStrings.ConnectionStrings["MelretroRADIUS"].ConnectionString =
-                    string.Join(";", connectionPlaceholders);
+                    string.Join(";", connectionParts);
 
                 config.Save(System.Configuration.ConfigurationSaveMode.Minimal);
                 config = null;

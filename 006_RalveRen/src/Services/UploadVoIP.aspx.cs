@@ -54,8 +54,8 @@ namespace RalveRen.Services
             {
                 string line = sr.ReadLine().Replace("'", "").Replace("\t", "");
                 lineNum++;
-                string [] ss = line.Split(',');
-                if (ss.Length != 2)
+                string [] parts = line.Split(',');
+                if (parts.Length != 2)
                 {
                     lblMessage.Text = "Invalid file format in line " + lineNum.ToString();
                     lblMessage.Visible = true;
@@ -64,7 +64,7 @@ namespace RalveRen.Services
                 }
                 //make sure the second part is a number
                 decimal price;
-                if (!Decimal.TryParse(ss[1].Trim(), out price)) {
+                if (!Decimal.TryParse(parts[1].Trim(), out price)) {
                     lblMessage.Text = "Invalid file format in line " + lineNum.ToString();
                     lblMessage.Visible = true;
                     sr.Close();
@@ -72,7 +72,7 @@ namespace RalveRen.Services
                 }
 
                 //now add to the collection; we overwrite any existing settings
-                prices [ss [0].Trim ()] = price;
+                prices [parts [0].Trim ()] = price;
             }
             sr.Close();
 
