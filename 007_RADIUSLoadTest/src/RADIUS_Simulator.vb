@@ -47,7 +47,7 @@ Public Class RADIUS_Simulator
     Private mAccACKCounter As Long
     Private mAttributesList As New Collection 'коллекция атрибутов (AttribValue объекты)
     Private UserName_Attribute() As Byte
-    Private EventTimestamp_Attribute() As Byte
+    Private NasIPAddress_Attribute() As Byte
 
 
     ''' <summary>
@@ -277,7 +277,7 @@ Public Class RADIUS_Simulator
         ' type 4 with length 6, sized for the four IPv4 address bytes appended in the other
         ' constructor.
         UserName_Attribute = New Byte() {1, 2}
-        EventTimestamp_Attribute = New Byte() {4, 6}
+        NasIPAddress_Attribute = New Byte() {4, 6}
     End Sub
 
     ''' <summary>
@@ -300,7 +300,7 @@ Public Class RADIUS_Simulator
                    ByVal Attribs As Collection)
 
         UserName_Attribute = New Byte() {1, 2}
-        EventTimestamp_Attribute = New Byte() {4, 6}
+        NasIPAddress_Attribute = New Byte() {4, 6}
         ServerIP = ServerAddress
         AuthPort = AuthPortNum
         AccPort = AccPortNum
@@ -309,7 +309,7 @@ Public Class RADIUS_Simulator
         ServerSecret = Secret
         Attributes = Attribs
         ' GetLocalAddress returns Nothing when the host has no IPv4 address.
-        EventTimestamp_Attribute = ConcatArrays(EventTimestamp_Attribute, GetLocalAddress.GetAddressBytes())
+        NasIPAddress_Attribute = ConcatArrays(NasIPAddress_Attribute, GetLocalAddress.GetAddressBytes())
     End Sub
 
     ''' <summary>
@@ -716,7 +716,7 @@ Public Class RADIUS_Simulator
         ' Every packet puts its attributes in this order: user name, the address attribute, the
         ' configured attributes, then the password or the status and session attributes appended
         ' below.
-        Dim FlagStart As Byte() = ConcatArrays(UserName_Attribute, EventTimestamp_Attribute, tmpLI)
+        Dim FlagStart As Byte() = ConcatArrays(UserName_Attribute, NasIPAddress_Attribute, tmpLI)
 
         'пакет Радиус авторизации
         Select Case PacketType
