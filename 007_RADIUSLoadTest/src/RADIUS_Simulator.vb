@@ -650,13 +650,13 @@ Public Class RADIUS_Simulator
     ''' Creates Radius packet
     ''' </summary>
     ''' <param name="PacketType">Radius Packet type (Auth/Acct)</param>
-    ''' <param name="mAcctStatusType"> Acct Status Type</param>
+    ''' <param name="AcctStatus"> Acct Status Type</param>
     ''' <remarks></remarks>
-  Private Sub SendRadiusPacket(ByVal PacketType As PacketType, ByVal mAcctStatusType As Byte)
+  Private Sub SendRadiusPacket(ByVal PacketType As PacketType, ByVal AcctStatus As Byte)
 
         Dim ResData() As Byte = Nothing 'результирующий пакет
         Dim DestPort As Integer
-        Dim tmpLI() As Byte = Nothing 'временный массив - для сбора атрибутов
+        Dim ConfiguredAttributes() As Byte = Nothing 'временный массив - для сбора атрибутов
 
         'записываем RADIUS атрибуты
         If Dictionary.Radius.Count <> 0 Then
@@ -665,13 +665,13 @@ Public Class RADIUS_Simulator
             For Each aVal As AttribValue In Attributes
 
                 'создаем объект атрибут
-                Dim a As Attribute = Dictionary.GetAttrib(aVal.Name)
+                Dim attrib As Attribute = Dictionary.GetAttrib(aVal.Name)
                 ' An unknown attribute name aborts the whole packet before anything is sent.
-                If a Is Nothing Then Throw New ApplicationException(String.Format(StringLookup.LookupTable.vQ4LxrVOLL(&H2986), aVal.Name))
+                If attrib Is Nothing Then Throw New ApplicationException(String.Format(StringLookup.LookupTable.vQ4LxrVOLL(&H2986), aVal.Name))
                 ' Only attributes whose UsedIn entry for this packet type equals 1 are added.
-                If CInt(a.UsedIn(PacketType)) = 1 Then
+                If CInt(attrib.UsedIn(PacketType)) = 1 Then
 
-                    Select Case a.Type
+                    Select Case attrib.Type
                         'байтовый массив
                         Case StringLookup.LookupTable.vQ4LxrVOLL(&H29CA)
                             ResData = StringToBytes(aVal.Value)
@@ -689,14 +689,14 @@ Public Class RADIUS_Simulator
                     End Select
 
                     'собираем заголовок атрибут
-                    Dim AttribHeader As Byte() = {a.Code, ResData.Length + 2}
+                    Dim AttribHeader As Byte() = {attrib.Code, ResData.Length + 2}
                     'добавляем значение атрибут
                     'для VSA Атрибутов:
-                    If a.Code = 26 Then
+                    If attrib.Code = 26 Then
                         'увеличиваем длину на 6 байт: 4 байта (Vendor ID)+2байта (VSA Type + VSA Length)
                         AttribHeader(1) = AttribHeader(1) + 6
                         'двойная упаковка VSA
-                        AttribHeader = ConcatArrays(AttribHeader, IntToBytes(a.Vendor), MakeArray(a.VSACode, ResData.Length + 2))
+                        AttribHeader = ConcatArrays(AttribHeader, IntToBytes(attrib.Vendor), MakeArray(attrib.VSACode, ResData.Length + 2))
                     End If
 
                     ' For type 26 the header already holds code, outer length, a big-endian vendor
@@ -705,18 +705,18 @@ Public Class RADIUS_Simulator
                     ResData = ConcatArrays(AttribHeader, ResData)
 
                     'добавляем аттрибут в результирующий список аттрибутов
-                    tmpLI = ConcatArrays(tmpLI, ResData)
+                    ConfiguredAttributes = ConcatArrays(ConfiguredAttributes, ResData)
                 End If
             Next
         End If
 
-        Dim DT(1) As Byte 'байтовый пакет начальной последовательности пакета
+        Dim CodeAndIdentifier(1) As Byte 'байтовый пакет начальной последовательности пакета
         Dim md As New MD5CryptoServiceProvider
 
         ' Every packet puts its attributes in this order: user name, the address attribute, the
         ' configured attributes, then the password or the status and session attributes appended
         ' below.
-        Dim FlagStart As Byte() = ConcatArrays(UserName_Attribute, NasIPAddress_Attribute, tmpLI)
+        Dim PacketAttributes As Byte() = ConcatArrays(UserName_Attribute, NasIPAddress_Attribute, ConfiguredAttributes)
 
         'пакет Радиус авторизации
         Select Case PacketType
@@ -737,16 +737,16 @@ Public Class RADIUS_Simulator
                 'username, password
                 Password_Attribute = ConcatArrays(Password_Attribute, Password_Attribute_EncArray) 'заголовок + пароль
 
-                FlagStart = ConcatArrays(FlagStart, Password_Attribute)
+                PacketAttributes = ConcatArrays(PacketAttributes, Password_Attribute)
 
-                DT(0) = PacketType.Access_Request
+                CodeAndIdentifier(0) = PacketType.Access_Request
                 DestPort = mAuthPort
 
                 'пакет Радиус аккаунтинга
             Case PacketType.Accounting_Request
                 ' Type 40 with length 6, holding a four-byte big-endian value whose last byte is
                 ' the status.
-                Dim Type_MyClass_Attribute() As Byte = New Byte() {40, 6, 0, 0, 0, mAcctStatusType}
+                Dim AcctStatusType_Attribute() As Byte = New Byte() {40, 6, 0, 0, 0, AcctStatus}
                 Dim AcctSessionID_Attribute() As Byte
 
                 'зануляем RequestAuthenticator
@@ -761,9 +761,9 @@ Public Class RADIUS_Simulator
                 AcctSessionID_Attribute = New Byte() {&H2C, AcctSessionID.ToString.Length + 2}
                 AcctSessionID_Attribute = ConcatArrays(AcctSessionID_Attribute, StringToBytes(AcctSessionID.ToString))
 
-                FlagStart = ConcatArrays(FlagStart, Type_MyClass_Attribute, AcctSessionID_Attribute)
+                PacketAttributes = ConcatArrays(PacketAttributes, AcctStatusType_Attribute, AcctSessionID_Attribute)
 
-                DT(0) = PacketType.Accounting_Request
+                CodeAndIdentifier(0) = PacketType.Accounting_Request
                 DestPort = mAcctPort
         End Select
 
@@ -771,26 +771,26 @@ Public Class RADIUS_Simulator
         ' authenticator. The reverse puts the length in network order on little-endian hosts.
         ' Example: 38 attribute bytes give 58, sent as {0, 58}. CShort raises OverflowException
         ' above 32767.
-        Dim DL() As Byte = System.BitConverter.GetBytes(CShort(20 + FlagStart.Length))
-        Array.Reverse(DL)
+        Dim LengthBytes() As Byte = System.BitConverter.GetBytes(CShort(20 + PacketAttributes.Length))
+        Array.Reverse(LengthBytes)
 
         ' Identifiers run 1 to 254 and then 0; 255 is never sent.
         uIdentifier = uIdentifier + 1
         If uIdentifier > 254 Then uIdentifier = 0
-        DT(1) = uIdentifier
+        CodeAndIdentifier(1) = uIdentifier
 
         ' compute Request Athenticator 16 bytes
         ' rfc2138.pdf
         If PacketType = PacketType.Accounting_Request Then
             ' This runs after the length and identifier are set, because both are covered by the
             ' hash. The result replaces the zeros and is reused when the reply is checked.
-            RequestAuthenticator = md.ComputeHash(ConcatArrays(DT, DL, RequestAuthenticator, FlagStart, ServerSecret_Array))
+            RequestAuthenticator = md.ComputeHash(ConcatArrays(CodeAndIdentifier, LengthBytes, RequestAuthenticator, PacketAttributes, ServerSecret_Array))
         End If
 
         'radius пакет
-        Dim RadList() As Byte = ConcatArrays(DT, DL, RequestAuthenticator, FlagStart)
+        Dim RadList() As Byte = ConcatArrays(CodeAndIdentifier, LengthBytes, RequestAuthenticator, PacketAttributes)
 
-        SendData(RadList, DestPort, mAcctStatusType = AcctStatusType.Start)
+        SendData(RadList, DestPort, AcctStatus = AcctStatusType.Start)
 
     End Sub
 
