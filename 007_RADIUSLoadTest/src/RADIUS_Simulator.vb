@@ -532,10 +532,10 @@ Public Class RADIUS_Simulator
   Public Function EncryptPass(ByVal Pass() As Byte, _
                                ByVal Secret() As Byte, _
                                ByVal RA() As Byte) As Byte()
-        Dim c As Byte() = Nothing
-        Dim b As Byte() = Nothing
+        Dim Cipher As Byte() = Nothing
+        Dim Key As Byte() = Nothing
 
-        Dim l As New MD5CryptoServiceProvider()
+        Dim md5 As New MD5CryptoServiceProvider()
 
         If Pass.Length = 0 OrElse (Pass.Length Mod 16) > 0 Then
             ' ReDim Preserve pads with zeros to the next multiple of 16, and an empty password
@@ -543,18 +543,18 @@ Public Class RADIUS_Simulator
             ' so Password_Array stays unpadded.
             ReDim Preserve Pass((((Pass.Length \ 16) + 1) * 16) - 1)
         End If
-        b = l.ComputeHash(ConcatArrays(Secret, RA))
+        Key = md5.ComputeHash(ConcatArrays(Secret, RA))
 
         ' Each 16-byte block is XORed with a key. The first key is MD5(secret + authenticator) and
         ' each later key is MD5(secret + previous cipher block). The output is as long as the
         ' padded input, e.g. 32 bytes for a 20-byte password.
         For i As Integer = 0 To (Pass.Length \ 16) - 1
-            c = ConcatArrays(c, ArrayXOR(ArrayPart(Pass, i * 16, 16), b))
-            b = l.ComputeHash(ConcatArrays(Secret, ArrayPart(c, i * 16, 16)))
+            Cipher = ConcatArrays(Cipher, ArrayXOR(ArrayPart(Pass, i * 16, 16), Key))
+            Key = md5.ComputeHash(ConcatArrays(Secret, ArrayPart(Cipher, i * 16, 16)))
         Next
 
 
-        Return c
+        Return Cipher
     End Function
 
     ''' <summary>
@@ -812,20 +812,20 @@ Public Class RADIUS_Simulator
     ''' <remarks></remarks>
   Private Function HexToBytes(ByVal HexString As String) As Byte()
         ' An empty string returns Nothing.
-        Dim a() As Byte = Nothing 'result array
+        Dim Result() As Byte = Nothing
         If HexString.Length > 0 Then
             Dim StringPosition As Integer = 1
             Dim DataLength As Integer = HexString.Length \ 2
-            ReDim a(DataLength - 1)
+            ReDim Result(DataLength - 1)
 
             For i As Integer = 0 To DataLength - 1
                 ' Mid is 1-based and reads two hex digits per byte, ignoring an odd final digit.
                 ' Example: "0A1B" gives {10, 27}.
-                a(i) = Convert.ToByte(Mid(HexString, StringPosition, 2), 16)
+                Result(i) = Convert.ToByte(Mid(HexString, StringPosition, 2), 16)
                 StringPosition += 2
             Next
         End If
-        Return a
+        Return Result
     End Function
 
     ''' <summary>
