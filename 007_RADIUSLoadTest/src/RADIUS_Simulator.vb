@@ -394,8 +394,7 @@ Public Class RADIUS_Simulator
             Throw New Exception(StringLookup.LookupTable.vQ4LxrVOLL(&H28CA), ex)
         End Try
         RBuf = New Byte() {}
-        Dim sender As New IPEndPoint(IPAddress.Any, destPort)
-        Dim Remote As EndPoint = sender
+        Dim Remote As EndPoint = New IPEndPoint(IPAddress.Any, destPort)
 
         Try
             ' Reset before the receive starts, so a signal left over from an earlier reply cannot
@@ -433,18 +432,16 @@ Public Class RADIUS_Simulator
             Exit Sub
         End If
 
-        Dim Ansdata As Byte()
-        Ansdata = RBuf
-        ' Ansdata is the same array as RBuf, so this overwrites the reply's authenticator field in
+        ' This overwrites the reply's authenticator field of RBuf in
         ' place. The expected response authenticator is MD5 of the reply with the request
         ' authenticator in that field, followed by the shared secret.
-        Array.Copy(RequestAuthenticator, 0, Ansdata, 4, 16)
+        Array.Copy(RequestAuthenticator, 0, RBuf, 4, 16)
 
         Dim md5 As New MD5CryptoServiceProvider
 
         ' A reply whose signature does not match returns without touching any counter, so it shows
         ' in no statistic.
-        If Not CompareArrays(md5.ComputeHash(ConcatArrays(Ansdata, ServerSecret_Array)), AR) Then Exit Sub
+        If Not CompareArrays(md5.ComputeHash(ConcatArrays(RBuf, ServerSecret_Array)), AR) Then Exit Sub
 
         Select Case PacketCode
             Case PacketType.Access_Accept
@@ -459,16 +456,14 @@ Public Class RADIUS_Simulator
     Private Sub ReceiveCallback(ByVal ar As IAsyncResult)
 
         Dim so As ReceiveState = ar.AsyncState
-        Dim s As Socket = so._socket
-        Dim sender As New IPEndPoint(IPAddress.Any, 0)
-        Dim Remote As EndPoint = sender
+        Dim Remote As EndPoint = New IPEndPoint(IPAddress.Any, 0)
 
 
         Try
 
             ' Runs on a pool thread. ByteCount and RBuf must be set before RecvDone is signalled,
             ' because SendData reads them as soon as its wait ends.
-            ByteCount = s.EndReceiveFrom(ar, Remote)
+            ByteCount = so._socket.EndReceiveFrom(ar, Remote)
             RBuf = so._buffer
             ' Trims RBuf to the bytes actually received, which makes the length check in SendData
             ' meaningful.
