@@ -62,14 +62,14 @@ Public Class Dictionary
                 If Not Left(sLine, 1) = "#" And Not sLine = "" Then
                     Dim attr As Attribute = Nothing
                     Dim rule As Integer
-                    Dim dataType As String = fetch(sLine, 1).ToUpper
-                    If dataType = "ATTRIBUTE" Then
+                    Dim keyword As String = fetch(sLine, 1).ToUpper
+                    If keyword = "ATTRIBUTE" Then
                         ' A non-numeric code makes CInt throw. Only IOException is caught below,
                         ' so that error goes to the caller, though the reader is still closed.
                         attr = New Attribute(fetch(sLine, 2), CInt(fetch(sLine, 3)), _
                          fetch(sLine, 4).ToLower)
                         rule = 5
-                    ElseIf dataType = "VENDOR-SPECIFIC-ATTRIBUTE" Then
+                    ElseIf keyword = "VENDOR-SPECIFIC-ATTRIBUTE" Then
                         ' Vendor-specific lines have one more field before the usage flags, so the
                         ' flags start at field 6 instead of 5. Code 26 is the RADIUS
                         ' Vendor-Specific attribute type.

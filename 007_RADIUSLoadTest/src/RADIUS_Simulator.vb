@@ -371,19 +371,19 @@ Public Class RADIUS_Simulator
     ''' </summary>
     ''' <param name="data">radius packet data</param>
     ''' <param name="destPort">radius server destination udp port</param>
-    ''' <param name="FlagAcct">True - accounting start packet</param>
+    ''' <param name="IsAcctStart">True - accounting start packet</param>
     ''' <remarks></remarks>
   Private Sub SendData(ByVal data() As Byte, _
                               ByVal destPort As Integer, _
-                              ByVal FlagAcct As Boolean)
+                              ByVal IsAcctStart As Boolean)
 
         ' Counted before the send, so a request whose send fails is still counted.
         Select Case data(0)
             Case PacketType.Access_Request
                 mAuthRequestsCounter = mAuthRequestsCounter + 1
             Case PacketType.Accounting_Request
-                ' FlagAcct True counts a Start; anything else counts a Stop.
-                If FlagAcct Then mAccStartCounter = mAccStartCounter + 1 Else mAccStopCounter = mAccStopCounter + 1
+                ' IsAcctStart True counts a Start; anything else counts a Stop.
+                If IsAcctStart Then mAccStartCounter = mAccStartCounter + 1 Else mAccStopCounter = mAccStopCounter + 1
         End Select
 
         Dim ipep As New IPEndPoint(mServerIP, destPort)

@@ -26,15 +26,15 @@ Public Class Tester
 
     Public Sub StartTesting()
         Dim rand As New Random
-        Dim tmpString As String
+        Dim userNumber As String
         While Not TestingAborted
             ' Picks a user from 0 to TotalUsers-1. For example, with "test" and 100 users this
             ' gives "test0" to "test99", and the password gets the same suffix. With 0 users, the
             ' simulator keeps its previous credentials.
             If TotalUsers <> 0 Then
-                tmpString = rand.Next(TotalUsers).ToString
-                Simulator.UserID = Username & tmpString
-                Simulator.Password = Me.Password & tmpString
+                userNumber = rand.Next(TotalUsers).ToString
+                Simulator.UserID = Username & userNumber
+                Simulator.Password = Me.Password & userNumber
             End If
             If TestingAborted Then Exit While
             Try
