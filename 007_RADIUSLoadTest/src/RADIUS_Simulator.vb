@@ -783,9 +783,9 @@ Public Class RADIUS_Simulator
         End If
 
         'radius пакет
-        Dim RadList() As Byte = ConcatArrays(CodeAndIdentifier, LengthBytes, RequestAuthenticator, PacketAttributes)
+        Dim Packet() As Byte = ConcatArrays(CodeAndIdentifier, LengthBytes, RequestAuthenticator, PacketAttributes)
 
-        SendData(RadList, DestPort, AcctStatus = AcctStatusType.Start)
+        SendData(Packet, DestPort, AcctStatus = AcctStatusType.Start)
 
     End Sub
 
