@@ -27,7 +27,7 @@ namespace Service.Tests
                 if (started) return;
                 started = true;
                 Settings.Instance.BusLayerCode = 1;
-                RadiusServer2.PacketHandler.ExpiresAt = DateTime.MaxValue;
+                Melretro.RADIUS.PacketHandler.ExpiresAt = DateTime.MaxValue;
                 Settings.Instance.Network.ServerIP = "127.0.0.1";
                 Settings.Instance.Clients.Clear();
                 Settings.Instance.Clients.Add("127.0.0.1", new ClientInfo("127.0.0.1", Secret, 3799));

@@ -11,7 +11,6 @@ using System.Timers;
 using BusLayer;
 using Melretro.RADIUS.Common;
 using Melretro.RADIUS.Listeners;
-using RadiusServer2;
 using Timer = System.Timers.Timer;
 
 namespace Melretro.RADIUS

@@ -111,7 +111,7 @@ Melretro.RADIUS.Common.Settings.Instance.LogMessage(Melretro.RADIUS.Common.Utili
 return;
 }
 finally { ReceiveDone.Set();  }
-RadiusServer2.PacketHandler handler = new RadiusServer2.PacketHandler(client, data, remoteEndPoint);
+Melretro.RADIUS.PacketHandler handler = new Melretro.RADIUS.PacketHandler(client, data, remoteEndPoint);
 System.Threading.ThreadPool.QueueUserWorkItem(new System.Threading.WaitCallback(handler.RunProcessing));
 }
 private void InitializeSignal() //Shared secret

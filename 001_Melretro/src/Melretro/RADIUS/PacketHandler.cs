@@ -7,8 +7,9 @@ using System.Collections.Generic;
 using Melretro.RADIUS.Common;
 using Melretro.RADIUS.Common.Enums;
 using System.Runtime.CompilerServices;
+using Melretro.RADIUS.Service;
 
-namespace RadiusServer2
+namespace Melretro.RADIUS
 {
 	internal class PacketHandler
 	{
@@ -18,7 +19,7 @@ namespace RadiusServer2
 		private Socket socket;
 
 		private static uint requestCounter;
-		private static Dictionary<uint, CipherModel.CipherContext> pendingRequests;
+		private static Dictionary<uint, RequestOrigin> pendingRequests;
 		internal static DateTime ExpiresAt;
 		private RadiusPacket originalPacket;
 
@@ -57,7 +58,7 @@ namespace RadiusServer2
 			byte[] attribValue = null;
 			Melretro.RADIUS.Common.Attribute attrib = null;
 			int msgAuthOffset = 0;
-			CipherModel.CipherContext proxyContext = null;
+			RequestOrigin proxyContext = null;
 
 			if (packetData.Length < 4)
 			{
@@ -224,7 +225,7 @@ namespace RadiusServer2
 								proxyContext = pendingRequests[requestId];
 								pendingRequests.Remove(requestId);
 							}
-							Array.Copy(proxyContext.StateBlock, 0, authData, 4, 16);
+							Array.Copy(proxyContext.Authenticator, 0, authData, 4, 16);
 						}
 						else
 						{
@@ -249,7 +250,7 @@ namespace RadiusServer2
 				Array.Clear(msgAuthData, msgAuthOffset, 16);
 				if (packet.Code != Melretro.RADIUS.Common.Enums.PacketType.Access_Request && proxyContext != null)
 				{
-					Array.Copy(proxyContext.StateBlock, 0, msgAuthData, 4, 16);
+					Array.Copy(proxyContext.Authenticator, 0, msgAuthData, 4, 16);
 				}
 				HMACMD5 hmac = new HMACMD5(packet.Client.SecretBytes);
 
@@ -528,7 +529,7 @@ namespace RadiusServer2
 			}
 
 			uint requestId;
-			var context = new CipherModel.CipherContext(((IPEndPoint)remoteEndPoint).Address.GetAddressBytes(), ((IPEndPoint)remoteEndPoint).Port, packet.Authenticator);
+			var context = new RequestOrigin(((IPEndPoint)remoteEndPoint).Address.GetAddressBytes(), ((IPEndPoint)remoteEndPoint).Port, packet.Authenticator);
 			lock (pendingRequests)
 			{
 				requestCounter++;
@@ -570,7 +571,7 @@ namespace RadiusServer2
 			}
 
 			uint requestId;
-			var context = new CipherModel.CipherContext(((IPEndPoint)remoteEndPoint).Address.GetAddressBytes(), ((IPEndPoint)remoteEndPoint).Port, packet.Authenticator);
+			var context = new RequestOrigin(((IPEndPoint)remoteEndPoint).Address.GetAddressBytes(), ((IPEndPoint)remoteEndPoint).Port, packet.Authenticator);
 			lock (pendingRequests)
 			{
 				requestCounter++;
@@ -591,19 +592,19 @@ namespace RadiusServer2
 
 			Array.Clear(packet.Authenticator, 0, 16);
 			SendPacket(packet, (Melretro.RADIUS.Common.Enums.PacketType)Enum.Parse(typeof(Melretro.RADIUS.Common.Enums.PacketType), packet.Code.ToString()), (IPEndPoint)target);
-			context.StateBlock = packet.Authenticator;
+			context.Authenticator = packet.Authenticator;
 		}
 
 
 		[MethodImpl(MethodImplOptions.NoInlining)]
-		private void ForwardToNas(RadiusPacket packet, CipherModel.CipherContext context)
+		private void ForwardToNas(RadiusPacket packet, RequestOrigin context)
 		{
-			var nasEndPoint = new IPEndPoint(IPAddress.Parse(FormatAddress(context.Key)), context.KeySize);
+			var nasEndPoint = new IPEndPoint(IPAddress.Parse(FormatAddress(context.OriginIP)), context.OriginPort);
 			BusLayer.Business business = new BusLayer.Business();
 			business.OnForwardToNAS(packet, nasEndPoint.Address.ToString());
 
 			packet.RemoveLastAttribValue(Melretro.RADIUS.Common.Enums.AttributeCodes.Class);
-			packet.Authenticator = context.CounterBlock;
+			packet.Authenticator = context.OriginalAuthenticator;
 
 			packet.Client = Settings.Instance.Clients.GetClient(nasEndPoint.Address.ToString());
 			if (packet.Client == null)
@@ -644,7 +645,7 @@ namespace RadiusServer2
 		[MethodImpl(MethodImplOptions.NoInlining)]
 		static PacketHandler()
 		{
-			pendingRequests = new Dictionary<uint, CipherModel.CipherContext>();
+			pendingRequests = new Dictionary<uint, RequestOrigin>();
 			requestCounter = 0;
 		}
 	}
