@@ -136,7 +136,7 @@ namespace Melretro.RADIUS
 							{
 								throw new ApplicationException("Wrong attribute length! Vendor-Specific attribute length cannot be less than 8!");
 							}
-							int vendorId = Convert.ToInt32(ByteUtils.Byte2int(ByteUtils.ArrayPart(attribValue, 0, 4)));
+							int vendorId = ByteUtils.Byte2int(ByteUtils.ArrayPart(attribValue, 0, 4));
 							int vendorType = Convert.ToInt32(attribValue[4]);
 							int vendorValueLength = attribLength - 8;
 							attribValue = ByteUtils.ArrayPart(attribValue, 6, vendorValueLength);
@@ -190,7 +190,7 @@ namespace Melretro.RADIUS
 
 
 
-			if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo)
+			if (Settings.Instance.Log.LogMode.TraceInfo)
 			{
 				packet.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 			}
@@ -344,7 +344,7 @@ namespace Melretro.RADIUS
 						}
 						catch (Exception ex)
 						{
-							if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning && (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo == false))
+							if (Settings.Instance.Log.LogMode.TraceWarning && (Settings.Instance.Log.LogMode.TraceInfo == false))
 							{
 								originalPacket.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 							}
@@ -370,10 +370,10 @@ namespace Melretro.RADIUS
 						{
 							switch (packet.GetAttribIntegerValue(Melretro.RADIUS.Common.Enums.AttributeCodes.Acct_Status_Type, 0))
 							{
-								case 1:
+								case (uint)Melretro.RADIUS.Common.Enums.AcctStatusType.Start:
 									accountingBusiness.AccountingStart(packet);
 									break;
-								case 2:
+								case (uint)Melretro.RADIUS.Common.Enums.AcctStatusType.Stop:
 									accountingBusiness.AccountingStop(packet);
 									break;
 								default:
@@ -383,7 +383,7 @@ namespace Melretro.RADIUS
 						}
 						catch (Exception ex2)
 						{
-							if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning && (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo == false))
+							if (Settings.Instance.Log.LogMode.TraceWarning && (Settings.Instance.Log.LogMode.TraceInfo == false))
 							{
 								originalPacket.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 							}
@@ -420,7 +420,7 @@ namespace Melretro.RADIUS
 		[MethodImpl(MethodImplOptions.NoInlining)]
 		private void SendReject(RadiusPacket packet)
 		{
-			if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning && (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo == false))
+			if (Settings.Instance.Log.LogMode.TraceWarning && (Settings.Instance.Log.LogMode.TraceInfo == false))
 			{
 				originalPacket.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 			}
@@ -515,7 +515,7 @@ namespace Melretro.RADIUS
 			packet.Client = Settings.Instance.Clients.GetClient(((IPEndPoint)target).Address.ToString());
 			if (packet.Client == null)
 			{
-				if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning && (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo == false))
+				if (Settings.Instance.Log.LogMode.TraceWarning && (Settings.Instance.Log.LogMode.TraceInfo == false))
 				{
 					originalPacket.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 				}
@@ -533,7 +533,7 @@ namespace Melretro.RADIUS
 			lock (pendingRequests)
 			{
 				requestCounter++;
-				if (requestCounter == 2147483647)
+				if (requestCounter == int.MaxValue)
 				{
 					requestCounter = 1;
 				}
@@ -548,7 +548,7 @@ namespace Melretro.RADIUS
 			classValue = ByteUtils.MergeArrays(new Array[] { localAddress, ByteUtils.Int2Byte(Convert.ToInt32(requestId)) });
 			packet.SetAttrib(Melretro.RADIUS.Common.Enums.AttributeCodes.Class, classValue, false);
 
-			SendPacket(packet, (Melretro.RADIUS.Common.Enums.PacketType)Enum.Parse(typeof(Melretro.RADIUS.Common.Enums.PacketType), packet.Code.ToString()), (IPEndPoint)target);
+			SendPacket(packet, packet.Code, (IPEndPoint)target);
 		}
 
 
@@ -561,7 +561,7 @@ namespace Melretro.RADIUS
 			packet.Client = Settings.Instance.Clients.GetClient(((IPEndPoint)target).Address.ToString());
 			if (packet.Client == null)
 			{
-				if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning && (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo == false))
+				if (Settings.Instance.Log.LogMode.TraceWarning && (Settings.Instance.Log.LogMode.TraceInfo == false))
 				{
 					originalPacket.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 				}
@@ -575,7 +575,7 @@ namespace Melretro.RADIUS
 			lock (pendingRequests)
 			{
 				requestCounter++;
-				if (requestCounter == 2147483647)
+				if (requestCounter == int.MaxValue)
 				{
 					requestCounter = 1;
 				}
@@ -591,7 +591,7 @@ namespace Melretro.RADIUS
 			packet.SetAttrib(Melretro.RADIUS.Common.Enums.AttributeCodes.Class, classValue, false);
 
 			Array.Clear(packet.Authenticator, 0, 16);
-			SendPacket(packet, (Melretro.RADIUS.Common.Enums.PacketType)Enum.Parse(typeof(Melretro.RADIUS.Common.Enums.PacketType), packet.Code.ToString()), (IPEndPoint)target);
+			SendPacket(packet, packet.Code, (IPEndPoint)target);
 			context.Authenticator = packet.Authenticator;
 		}
 
@@ -609,7 +609,7 @@ namespace Melretro.RADIUS
 			packet.Client = Settings.Instance.Clients.GetClient(nasEndPoint.Address.ToString());
 			if (packet.Client == null)
 			{
-				if (((TraceSwitch)Settings.Instance.Log.LogMode).TraceWarning && (((TraceSwitch)Settings.Instance.Log.LogMode).TraceInfo == false))
+				if (Settings.Instance.Log.LogMode.TraceWarning && (Settings.Instance.Log.LogMode.TraceInfo == false))
 				{
 					originalPacket.LogPacket(RadiusPacket.DirectionEnum.Incoming, ((IPEndPoint)remoteEndPoint).Address.ToString());
 				}
@@ -617,7 +617,7 @@ namespace Melretro.RADIUS
 				return;
 			}
 
-			SendPacket(packet, (Melretro.RADIUS.Common.Enums.PacketType)Enum.Parse(typeof(Melretro.RADIUS.Common.Enums.PacketType), packet.Code.ToString()), nasEndPoint);
+			SendPacket(packet, packet.Code, nasEndPoint);
 		}
 
 		[MethodImpl(MethodImplOptions.NoInlining)]
