@@ -43,7 +43,6 @@ return;
 }
 System.Net.IPEndPoint remoteEndPoint = new System.Net.IPEndPoint(System.Net.IPAddress.Any, GetPort());
 ReceiveContext context;
-string message;
 while (!GetStopped())
 {
 try
@@ -68,8 +67,7 @@ catch (System.Exception error)
 {
 try
 {
-message = Melretro.RADIUS.Common.Utilities.GetAllErrorMessages(error) + "\r\nپورت: " + localEndPoint.Address.ToString() + ":" + localEndPoint.Port.ToString();
-Melretro.RADIUS.Common.Settings.Instance.LogMessage(message, System.Diagnostics.EventLogEntryType.Error);
+Melretro.RADIUS.Common.Settings.Instance.LogMessage(Melretro.RADIUS.Common.Utilities.GetAllErrorMessages(error) + "\r\nپورت: " + localEndPoint.Address.ToString() + ":" + localEndPoint.Port.ToString(), System.Diagnostics.EventLogEntryType.Error);
 client.Close();
 client = new System.Net.Sockets.UdpClient(localEndPoint);
 }
